@@ -138,7 +138,7 @@ Public NotInheritable Class AyFileReader
             stringEnd += 1
         End While
 
-        Return Encoding.Latin1.GetString(data, position, stringEnd - position).Trim()
+        Return Encoding.GetEncoding(28591).GetString(data, position, stringEnd - position).Trim()
     End Function
 
     ''' <summary>

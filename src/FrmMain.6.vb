@@ -232,7 +232,7 @@ Partial Public Class FrmMain
 
 
         'lets not hard code this in... we'll dynamically set the location for later
-        MelleTixDataPath = Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)) & "/MelleTix.dat"
+        MelleTixDataPath = Path.Combine(Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)), "MelleTix.dat")
 
         'if the treeview has already been saved we can get it from the file
         If My.Computer.FileSystem.FileExists(MelleTixDataPath) Then

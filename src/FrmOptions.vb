@@ -142,7 +142,6 @@ Public Class FrmOptions
 
         Dim FlBrowse As New FolderBrowserDialog
         FlBrowse.SelectedPath = path
-        FlBrowse.UseDescriptionForTitle = True
         FlBrowse.Description = ReqName
 
         If FlBrowse.ShowDialog() = DialogResult.OK Then

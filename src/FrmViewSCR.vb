@@ -312,6 +312,21 @@ Public Class FrmViewSCR
         Return value
     End Function
 
+    ''' <summary>
+    ''' Shows the Screen Viewer, first loading fileName when one is given.
+    ''' </summary>
+    Public Sub ShowScreen(owner As IWin32Window, fileName As String)
+        If Not String.IsNullOrEmpty(fileName) Then
+            txtViewScr.Text = fileName
+            Try
+                LoadScreen(txtViewScr.Text, PictureBox1)
+            Catch ex As Exception
+                MsgBox("Error: " & ex.Message)
+            End Try
+        End If
+        ShowDialog(owner)
+    End Sub
+
     Private Sub BtnScr_Click(sender As Object, e As EventArgs) Handles btnScr.Click
         Dim fdlg As New OpenFileDialog()
         Dim DefDir As String = txtViewScr.Text

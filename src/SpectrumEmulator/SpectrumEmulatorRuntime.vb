@@ -279,7 +279,7 @@ Namespace SpectrumEmulator
             ' Stopwatch ticks per frame at normal speed (1×). At higher multipliers we loop
             ' multiple frames per nominal frame period (no wall-clock sleep between them).
             ' Machine Type 0 = ZX Spectrum 48K (3.5 MHz), Type 1 = 128K (3.546900 MHz).
-            Dim masterHz As Double = If(_machine.Model = SpectrumModel.ZX48K, 3500000.0, 3546900.0)
+            Dim masterHz As Double = If(_machine.Model = SpectrumModel.Spectrum48K, 3500000.0, 3546900.0)
             ' Stopwatch ticks per emulated frame. For example, with a Stopwatch.Frequency of
             ' 10,000,000 and a 70,000 T-state frame at 3.5 MHz, this is 10,000,000 × 70,000 /
             ' 3,500,000 = 200,000 ticks, or 20 ms.
@@ -437,7 +437,7 @@ Namespace SpectrumEmulator
                     tapeBeeperTransitions = _beeperTransitions.ToArray()
                 End If
                 ' This must match the clock rates used for frameTicks in EmulationThreadMain.
-                Dim masterClockHz As Long = If(_machine.Model = SpectrumModel.ZX48K, 3500000L, 3546900L)
+                Dim masterClockHz As Long = If(_machine.Model = SpectrumModel.Spectrum48K, 3500000L, 3546900L)
                 ' Frames run at an accelerated user multiplier are emulated but not rendered, and
                 ' their audio data is discarded.
                 If Volatile.Read(_speedMultiplier) = 1 Then
@@ -508,6 +508,12 @@ Namespace SpectrumEmulator
             ThrowIfDisposed()
             _machine.ULA.ReleaseAllKeys()
         End Sub
+
+        ' Forwards the SamRam NMI request (F5) to the machine.
+        Public Function RequestSamRamNMI() As Boolean
+            ThrowIfDisposed()
+            Return _machine.RequestSamRamNMI()
+        End Function
 
         ' -----------------------------------------------------------------------
         ' Dispose

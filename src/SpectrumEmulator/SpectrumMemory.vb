@@ -146,10 +146,10 @@ Namespace SpectrumEmulator
             Dim rowOffset As Integer = pixelY * SpectrumScreenWidth
             ' The 48K model uses 224 T-states per line, with the first paper byte 14336 T-states
             ' after frame start. Every other model uses 228 and 14361.
-            Dim lineLength As Integer = If(machine.Model = SpectrumMachine.SpectrumMachineModel.Model48K,
+            Dim lineLength As Integer = If(machine.Model = SpectrumModel.Spectrum48K,
                                            224,
                                            228)
-            Dim firstPaperLineOffset As Integer = If(machine.Model = SpectrumMachine.SpectrumMachineModel.Model48K,
+            Dim firstPaperLineOffset As Integer = If(machine.Model = SpectrumModel.Spectrum48K,
                                                      14336,
                                                      14361)
             ' lineStart sits 16 T-states before this line's first paper byte, which is where the
@@ -558,10 +558,10 @@ Namespace SpectrumEmulator
                 End If
 
                 Dim rowOffset As Integer = (scanline - BorderTop) * SpectrumScreenWidth * 3
-                Dim lineLength As Integer = If(machine.Model = SpectrumMachine.SpectrumMachineModel.Model48K,
+                Dim lineLength As Integer = If(machine.Model = SpectrumModel.Spectrum48K,
                                                224,
                                                228)
-                Dim firstPaperLineOffset As Integer = If(machine.Model = SpectrumMachine.SpectrumMachineModel.Model48K,
+                Dim firstPaperLineOffset As Integer = If(machine.Model = SpectrumModel.Spectrum48K,
                                                          14336,
                                                          14361)
                 Dim lineStart As Long = frameStartTState +

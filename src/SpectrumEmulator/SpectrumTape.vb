@@ -1110,8 +1110,9 @@ Public NotInheritable Class SpectrumTape
         Dim pulseData() As Byte = compressed
 
         If compression = 2 Then
-            Using input As New MemoryStream(compressed, False)
-                Using zlib As New ZLibStream(input, CompressionMode.Decompress)
+            ' zlib data: a 2-byte header, then the deflate stream (its Adler-32 trailer is not read).
+            Using input As New MemoryStream(compressed, 2, compressed.Length - 2, False)
+                Using zlib As New DeflateStream(input, CompressionMode.Decompress)
                     Using output As New MemoryStream()
                         zlib.CopyTo(output)
                         pulseData = output.ToArray()
