@@ -973,7 +973,7 @@ Partial Public Class frmSpectrum
         ' into the framebuffer.
         _machine.SetFramebuffer(_displayFramebuffer)
 
-        _machine.LoadROM("Roms\48.rom")
+        _machine.LoadROM(Path.Combine(AppContext.BaseDirectory, "roms", "48.rom"))
 
         _chkFastTapeLoader.Enabled = True
         _chkFastTapeLoader.Checked = True
