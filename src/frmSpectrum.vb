@@ -966,6 +966,7 @@ Partial Public Class frmSpectrum
         _chkSmartTapeLoading.Enabled = False
 
         _machine = New SpectrumMachine
+        AddHandler _machine.OpcodeFetched, AddressOf MachineOpcodeFetched
         ApplyULAPlusSupportSetting()
         _displayFramebuffer = New Byte(245760 - 1) {}
 
@@ -1224,6 +1225,7 @@ Partial Public Class frmSpectrum
         _tapeBadgeUserVisible = False
         _snapshotName = String.Empty
         _machine = New SpectrumMachine()
+        AddHandler _machine.OpcodeFetched, AddressOf MachineOpcodeFetched
         ApplyULAPlusSupportSetting()
         _displayFramebuffer = New Byte(245760 - 1) {}
         _machine.SetFramebuffer(_displayFramebuffer)
@@ -1261,7 +1263,8 @@ Partial Public Class frmSpectrum
     ''' <summary>
     ''' Builds a new machine of the selected model and inserts the tape. TZX files turn the ROM trap
     ''' off and play as a signal with audio and turbo on; other files keep the trap on and hide the
-    ''' TZX options. OpcodeFetched, which drives smart TZX loading, is hooked here.
+    ''' TZX options. OpcodeFetched, which drives smart TZX loading, is hooked here as on every
+    ''' machine the form builds.
     ''' </summary>
     Public Sub LaunchTape(fileName As String)
         _tapeBadgeUserVisible = True
@@ -1687,8 +1690,8 @@ Partial Public Class frmSpectrum
     End Sub
 
     ''' <summary>
-    ''' Runs for every opcode the machine reports through OpcodeFetched, which is hooked only on
-    ''' machines built by LaunchTape. Nothing happens unless a TZX tape is loaded, smart loading is
+    ''' Runs for every opcode the machine reports through OpcodeFetched, which is hooked on every
+    ''' machine the form builds. Nothing happens unless a TZX tape is loaded, smart loading is
     ''' ticked and the tape is not halted at IsStoppedAtExplicitTzxStop.
     ''' </summary>
     Private Sub MachineOpcodeFetched(address As UShort)
@@ -3079,6 +3082,7 @@ Partial Public Class frmSpectrum
             StopAutomaticTapeLoad()
             StopAndDisposeRuntime()
             _machine = New SpectrumMachine()
+            AddHandler _machine.OpcodeFetched, AddressOf MachineOpcodeFetched
             ApplyULAPlusSupportSetting()
 
             _displayFramebuffer = New Byte(245760 - 1) {}

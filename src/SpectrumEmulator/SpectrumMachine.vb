@@ -1507,6 +1507,13 @@ Public Class SpectrumMachine
 			.IFF2 = reader.IFF2,
 			.InterruptMode = reader.InterruptMode,
 			.BorderColour = reader.BorderColour}
+		If reader.Is128K Then
+			' As for a 128K .z80: RAM banks, 128K ROM and model (which resets paging), then the
+			' paging byte.
+			Buffer.BlockCopy(reader.Memory128K, 0, _spectrumRam128K, 0, _spectrumRam128K.Length)
+			Ensure128KROMLoaded(plus2:=False)
+			Write128KPaging(reader.Paging7FFD)
+		End If
 		_spectrumUla.WritePort(254, reader.BorderColour)
 		_spectrumCpu.LoadSnapshot(header48K)
 		_spectrumFrameNumber = 0

@@ -257,7 +257,7 @@ Public NotInheritable Class SpectrumTape
             SyncLock _syncRoot
                 If Not _loaded OrElse _blockCount <= 0 Then Return 0
                 If _isTzx Then
-                    Return Math.Max(1, Math.Min(_selectedTzxBlockNumber, _tzxBlockDescriptions.Count))
+                    Return Math.Max(1, Math.Min(SelectedTzxBlockNumber, _tzxBlockDescriptions.Count))
                 End If
                 Return Math.Max(1, Math.Min(_selectedTzxBlockNumber, _blockCount))
             End SyncLock
@@ -1599,7 +1599,7 @@ Public NotInheritable Class SpectrumTape
             End If
 
             If _tzxBlockDescriptions.Count = 0 Then Return False
-            Dim target As Integer = (Math.Max(1, Math.Min(_selectedTzxBlockNumber, _tzxBlockDescriptions.Count))) + (If(direction > 0, 1, -1))
+            Dim target As Integer = (Math.Max(1, Math.Min(SelectedTzxBlockNumber, _tzxBlockDescriptions.Count))) + (If(direction > 0, 1, -1))
             If target < 1 OrElse target > _tzxBlockDescriptions.Count Then Return False
 
             Dim segmentIndex As Integer = -1

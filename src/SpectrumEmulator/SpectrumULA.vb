@@ -632,10 +632,10 @@ Namespace SpectrumEmulator
 
             ' Bits 7 and 5 always read as 1. Bit 6 is the EAR input: it is set from the last EAR
             ' output written to the port, or from the tape level at tState, which is consulted for
-            ' TZX tapes only.
+            ' TZX tapes and for any tape while it plays.
             Dim returnedValue As Byte = CByte(result Or &HA0)
             Dim earInput As Boolean = _earOutput
-            If _tape.IsTzx Then
+            If _tape.IsTzx OrElse _tape.IsPlaying Then
                 earInput = earInput OrElse _tape.TapeGetEarLevel(tState)
             End If
             If earInput Then

@@ -41,4 +41,34 @@ Public Class EmulatorTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Sna128KComesUpAs128KWithItsPaging()
+        ' A 131103-byte .sna: header, banks 5, 2 and 3 (paged at C000h by 7FFDh = 13h), PC, the
+        ' paging byte, TR-DOS flag, then banks 0, 1, 4, 6 and 7. Each bank starts with B0h + bank.
+        Dim image As New List(Of Byte)(New Byte(26) {})
+        Dim bank = Function(n As Integer) As Byte()
+                       Dim b(16383) As Byte
+                       b(0) = CByte(&HB0 + n)
+                       Return b
+                   End Function
+        image.AddRange(bank(5)) : image.AddRange(bank(2)) : image.AddRange(bank(3))
+        image.AddRange({&H34, &H12, &H13, 0})
+        For Each n As Integer In {0, 1, 4, 6, 7}
+            image.AddRange(bank(n))
+        Next
+        Dim sna As String = Path.Combine(Path.GetTempPath(), "test128.sna")
+        File.WriteAllBytes(sna, image.ToArray())
+
+        ' As frmSpectrum.LaunchSnapshot: a new machine with the 48K ROM, then the snapshot.
+        Dim machine As New SpectrumMachine()
+        machine.LoadROM(Path.Combine(AppContext.BaseDirectory, "roms", "48.rom"))
+        machine.LoadSnapshot(sna)
+
+        Assert.Equal(SpectrumModel.Spectrum128K, machine.Model)
+        Assert.Equal(&H1234, CInt(machine.CPU.PC))
+        Assert.Equal(&HB5, CInt(machine.ReadMemory(&H4000US)))
+        Assert.Equal(&HB2, CInt(machine.ReadMemory(&H8000US)))
+        Assert.Equal(&HB3, CInt(machine.ReadMemory(&HC000US)))
+    End Sub
+
 End Class
