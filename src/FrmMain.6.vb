@@ -606,7 +606,7 @@ Partial Public Class FrmMain
                     ' Mid drops the parent path, so "C:\G\48K\Arcade" under "C:\G\48K" gives
                     ' "Arcade". The "folder" tag is how later code tells folders from game files,
                     ' whose Tag is their full path.
-                    subfolderNode = New TreeNode(Mid(folder, Len(dir) + 1).Replace("\", "")) With {.Tag = "folder"}
+                    subfolderNode = New TreeNode(Mid(folder, Len(dir) + 1).Replace(Path.DirectorySeparatorChar, "")) With {.Tag = "folder"}
                     parentNode.Nodes.Add(subfolderNode)
                     PopulateTreeView(folder, subfolderNode, FilterName)
                 Next

@@ -116,7 +116,8 @@ Partial Public Class FrmMain
                         Select Case lblPreviewType.Text
                             Case "Screenshot"
                                 ' The name has no extension yet. The source file's extension is
-                                ' added at copy time, so a .scr import stays .scr.
+                                ' added upper-cased at copy time, as the preview looks it up, so
+                                ' a .scr import stays .SCR.
                                 sDestinationFilename = sRoot & FileDirs.Thumbnails & sFileName
                             Case "Loading Screen"
                                 sDestinationFilename = sRoot & FileDirs.Screens & sFileName
@@ -135,7 +136,7 @@ Partial Public Class FrmMain
                                 ' Delete any existing images
                                 DeletePreviewImage()
                                 ' Copy new file
-                                FileCopy(sPreview, sDestinationFilename & sFileexts)
+                                FileCopy(sPreview, sDestinationFilename & sFileexts.ToUpper)
                                 ' This runs only after the old previews were removed and the copy
                                 ' succeeded.
                                 ChangePreviewMode(0)
@@ -220,11 +221,11 @@ Partial Public Class FrmMain
             ' Every supported extension is removed. An import with a different extension then
             ' never leaves an older preview beside the new one, so at most one file per item
             ' remains.
-            If File.Exists(sDestinationFilename & ".scr") Then File.Delete(sDestinationFilename & ".scr")
-            If File.Exists(sDestinationFilename & ".gif") Then File.Delete(sDestinationFilename & ".gif")
-            If File.Exists(sDestinationFilename & ".png") Then File.Delete(sDestinationFilename & ".png")
-            If File.Exists(sDestinationFilename & ".jpg") Then File.Delete(sDestinationFilename & ".jpg")
-            If File.Exists(sDestinationFilename & ".bmp") Then File.Delete(sDestinationFilename & ".bmp")
+            If File.Exists(sDestinationFilename & ".SCR") Then File.Delete(sDestinationFilename & ".SCR")
+            If File.Exists(sDestinationFilename & ".GIF") Then File.Delete(sDestinationFilename & ".GIF")
+            If File.Exists(sDestinationFilename & ".PNG") Then File.Delete(sDestinationFilename & ".PNG")
+            If File.Exists(sDestinationFilename & ".JPG") Then File.Delete(sDestinationFilename & ".JPG")
+            If File.Exists(sDestinationFilename & ".BMP") Then File.Delete(sDestinationFilename & ".BMP")
             If bResetPreview Then
                 pbPreview.Image = My.Resources.tape_loading_error
                 ImagemenuItems(True, False)

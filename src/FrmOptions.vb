@@ -145,8 +145,8 @@ Public Class FrmOptions
         FlBrowse.Description = ReqName
 
         If FlBrowse.ShowDialog() = DialogResult.OK Then
-            ' return selected value, plus final back slash
-            FolderRequester = FlBrowse.SelectedPath.ToString + "\"
+            ' return selected value, plus the platform's final separator ("\" on Windows)
+            FolderRequester = FlBrowse.SelectedPath.ToString + IO.Path.DirectorySeparatorChar
         Else
             ' If the dialog is cancelled, the original path comes back, so the caller's text box
             ' keeps its value.
@@ -157,26 +157,26 @@ Public Class FrmOptions
 
     End Function
 
-    Private Sub Btn48K_Click(sender As Object, e As EventArgs)
+    Private Sub Btn48K_Click(sender As Object, e As EventArgs) Handles btn48K.Click
         Dim tmp As String
         tmp = Me.FolderRequester(txt48KPath.Text, "Select path for 48K files")
         If tmp > "" Then txt48KPath.Text = tmp
 
     End Sub
 
-    Private Sub Btn128K_Click(sender As Object, e As EventArgs)
+    Private Sub Btn128K_Click(sender As Object, e As EventArgs) Handles btn128K.Click
         Dim tmp As String
         tmp = Me.FolderRequester(txt128KPath.Text, "Select path for 128K files")
         If tmp > "" Then txt128KPath.Text = tmp
     End Sub
 
 
-    Private Sub ChkEnable48K_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub ChkEnable48K_CheckedChanged(sender As Object, e As EventArgs) Handles ChkEnable48K.CheckedChanged
         SetMachineAvailability()
     End Sub
 
 
-    Private Sub ChkEnable128K_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub ChkEnable128K_CheckedChanged(sender As Object, e As EventArgs) Handles ChkEnable128K.CheckedChanged
         SetMachineAvailability()
     End Sub
 

@@ -1,0 +1,92 @@
+Imports System.Reflection
+
+Public Class LibraryTests
+
+    Private Shared Function Invoke(form As MelleTix.FrmMain, name As String, ParamArray args As Object()) As Object
+        Return GetType(MelleTix.FrmMain).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
+    End Function
+
+    Private Shared Function NewFolder(name As String) As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), name)
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Return folder & Path.DirectorySeparatorChar
+    End Function
+
+    ' Answers the next file dialog titled title with fileName, as a user typing it and pressing Open.
+    Private Shared Sub AnswerFileDialog(title As String, fileName As String)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                For Each dialog As Form In Application.OpenForms
+                    If dialog.Text <> title Then Continue For
+                    timer.Stop()
+                    Dim controls = dialog.Controls.Cast(Of Control)()
+                    controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                    controls.OfType(Of Button)().First(Function(c) c.Text = "Open").PerformClick()
+                    Return
+                Next
+            End Sub
+        timer.Start()
+    End Sub
+
+    ' FrmMain loads its tree icons from Application.StartupPath, which under the test host is the
+    ' host's folder: the icons built beside the tests are copied there first.
+    Private Shared Function NewMainForm() As MelleTix.FrmMain
+        Dim icons As String = Path.Combine(Application.StartupPath, "Assets", "TreeIcons")
+        Directory.CreateDirectory(icons)
+        For Each icon As String In Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "Assets", "TreeIcons"))
+            File.Copy(icon, Path.Combine(icons, Path.GetFileName(icon)), True)
+        Next
+        Return New MelleTix.FrmMain()
+    End Function
+
+    <Fact>
+    Public Sub ScanNamesNestedFoldersByTheirNames()
+        Dim library As String = NewFolder("library_scan")
+        Directory.CreateDirectory(Path.Combine(library, "Arcade", "Classic"))
+        File.WriteAllBytes(Path.Combine(library, "Arcade", "Classic", "game.tap"), {0})
+
+        Using form As MelleTix.FrmMain = NewMainForm()
+            Dim root As New TreeNode("48K")
+            Invoke(form, "PopulateTreeView", library, root, "")
+
+            Assert.Equal("Arcade", root.Nodes(0).Text)
+            Assert.Equal("Classic", root.Nodes(0).Nodes(0).Text)
+            Assert.Equal("game", root.Nodes(0).Nodes(0).Nodes(0).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportedPngIsShownAndDeleteRemovesIt()
+        Dim library As String = NewFolder("library_images")
+        Directory.CreateDirectory(library & "Thumbs")
+        Dim picture As String = Path.Combine(Path.GetTempPath(), "import.png")
+        File.WriteAllBytes(library & "Game.tap", {0})
+        Using bmp As New Bitmap(7, 5)
+            bmp.Save(picture, Imaging.ImageFormat.Png)
+        End Using
+
+        Using form As MelleTix.FrmMain = NewMainForm()
+            form.FileDirs.Spec48K = library
+            form.FileDirs.Thumbnails = "Thumbs" & Path.DirectorySeparatorChar
+            form.EmulatorSettings.scrThumbnails = True
+            Dim current As Object = GetType(MelleTix.FrmMain).GetField("sCurrentItem", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+            ' The game as selecting it in the tree sets it.
+            current.GetType().GetField("RootPath").SetValue(current, "48K")
+            current.GetType().GetField("Name").SetValue(current, "Game")
+            current.GetType().GetField("Tag").SetValue(current, library & "Game.tap")
+            GetType(MelleTix.FrmMain).GetField("iPreviewMode", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, 1)
+            form.lblFileName.Text = "Game"
+            Invoke(form, "ChangePreviewMode", 0)
+
+            AnswerFileDialog("Select file to import", picture)
+            form.tsImagePreviewImport.PerformClick()
+
+            Assert.Equal(New Size(7, 5), form.pbPreview.Image.Size)
+            form.tsImagePreviewDelete.PerformClick()
+            Assert.Empty(Directory.GetFiles(library & "Thumbs"))
+        End Using
+    End Sub
+
+End Class
