@@ -191,8 +191,11 @@ Partial Public Class FrmMain
         If sCurrentItem.PreviewPath <> String.Empty Then
             Using p As New Process
                 ' UseShellExecute must be True for a file path to open in its associated program;
-                ' .NET defaults it to False.
-                p.StartInfo = New ProcessStartInfo(sCurrentItem.PreviewPath) With {.UseShellExecute = True}
+                ' .NET defaults it to False. Mono's shell execute opens no document, so there the
+                ' desktop's opener, xdg-open, is started with the file.
+                p.StartInfo = If(Environment.OSVersion.Platform = PlatformID.Unix,
+                                 New ProcessStartInfo("xdg-open", """" & sCurrentItem.PreviewPath & """"),
+                                 New ProcessStartInfo(sCurrentItem.PreviewPath) With {.UseShellExecute = True})
                 p.Start()
             End Using
         End If
