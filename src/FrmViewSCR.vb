@@ -101,7 +101,10 @@ Public Class FrmViewSCR
                 Try
                     Dim zReader As New SpectrumEmulator.z80Reader
                     zReader.Load(sFile)
-                    Dim bmScreen As Bitmap = zReader.RenderScreen(2)
+                    ' A picture box that shows its image at actual size, as the viewer's does, gets
+                    ' the screen at 256 x 192 like every other format; a zoomed one, such as the main
+                    ' window's preview, keeps the double-size rendering.
+                    Dim bmScreen As Bitmap = zReader.RenderScreen(If(objPicBox.SizeMode = PictureBoxSizeMode.Normal, 1, 2))
                     objPicBox.Image = bmScreen
                 Catch ex As Exception
                 End Try
@@ -954,7 +957,8 @@ Public Class FrmViewSCR
                         MsgTmp.Append("Block $" & iDataBlock.ToString("X2") & ": " & iBlockSizeData.ToString & " bytes" & vbCrLf)
                 End Select
 
-                iOffsetBytes += iBlockSizeData
+                ' The next block follows this block's ID byte and its iBlockSizeData bytes.
+                iOffsetBytes = iOffsetData + iBlockSizeData
             Loop
         Catch ex As InvalidDataException
             MsgTmp.Append(vbCrLf & "ERROR: " & ex.Message)
