@@ -320,12 +320,9 @@ Public Class FrmViewSCR
     ''' </summary>
     Public Sub ShowScreen(owner As IWin32Window, fileName As String)
         If Not String.IsNullOrEmpty(fileName) Then
+            ' As if the name were typed and View pressed.
             txtViewScr.Text = fileName
-            Try
-                LoadScreen(txtViewScr.Text, PictureBox1)
-            Catch ex As Exception
-                MsgBox("Error: " & ex.Message)
-            End Try
+            BtnView_Click(btnView, EventArgs.Empty)
         End If
         ShowDialog(owner)
     End Sub
