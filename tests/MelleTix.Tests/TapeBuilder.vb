@@ -29,31 +29,25 @@ Public Module TapeBuilder
 
     ' Writes blocks as a .tap file (each behind its 2-byte little-endian length).
     Public Function WriteTap(fileName As String, ParamArray blocks As Byte()()) As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), fileName)
-        Using output As New MemoryStream()
-            For Each b As Byte() In blocks
-                output.WriteByte(CByte(b.Length And &HFF))
-                output.WriteByte(CByte(b.Length >> 8))
-                output.Write(b, 0, b.Length)
-            Next
-            File.WriteAllBytes(path, output.ToArray())
-        End Using
-        Return path
+        Return WriteTape(fileName, {}, {}, blocks)
     End Function
 
-    ' Writes blocks as a .tzx file of standard speed data blocks (ID &H10).
+    ' Writes blocks as a .tzx file of standard speed data blocks (ID &H10, 1000 ms pause).
     Public Function WriteTzx(fileName As String, ParamArray blocks As Byte()()) As String
+        Return WriteTape(fileName, Text.Encoding.ASCII.GetBytes("ZXTape!" & ChrW(&H1A) & ChrW(1) & ChrW(20)), {&H10, &HE8, 3}, blocks)
+    End Function
+
+    ' Writes header, then each block behind blockPrefix and its 2-byte little-endian length.
+    Private Function WriteTape(fileName As String, header As Byte(), blockPrefix As Byte(), blocks As Byte()()) As String
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), fileName)
-        Using output As New MemoryStream()
-            Dim signature As Byte() = Text.Encoding.ASCII.GetBytes("ZXTape!")
-            output.Write(signature, 0, signature.Length)
-            output.Write({&H1A, 1, 20}, 0, 3)
-            For Each b As Byte() In blocks
-                output.Write({&H10, &HE8, 3, CByte(b.Length And &HFF), CByte(b.Length >> 8)}, 0, 5)
-                output.Write(b, 0, b.Length)
-            Next
-            File.WriteAllBytes(path, output.ToArray())
-        End Using
+        Dim output As New List(Of Byte)(header)
+        For Each b As Byte() In blocks
+            output.AddRange(blockPrefix)
+            output.Add(CByte(b.Length And &HFF))
+            output.Add(CByte(b.Length >> 8))
+            output.AddRange(b)
+        Next
+        File.WriteAllBytes(path, output.ToArray())
         Return path
     End Function
 
