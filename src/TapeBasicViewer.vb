@@ -77,8 +77,8 @@ Public NotInheritable Class TapeBasicViewer
                 If data IsNot Nothing AndAlso data.Length > 1 AndAlso data(0) = 255 Then
                     tape.TapeConsumeNextBlock()
                     Dim name As String = Encoding.ASCII.GetString(block, 2, 10).TrimEnd()
-                    Dim autostart As Integer = block(14) Or (block(15) << 8)
-                    Dim programLength As Integer = block(16) Or (block(17) << 8)
+                    Dim autostart As Integer = block(14) Or (CInt(block(15)) << 8)
+                    Dim programLength As Integer = block(16) Or (CInt(block(17)) << 8)
                     result.AppendLine("Program: " & name & If(autostart < 32768, "  (LINE " & autostart & ")", ""))
                     result.AppendLine()
                     result.Append(ListProgram(data, 1, Math.Min(programLength, data.Length - 2)))
@@ -96,8 +96,8 @@ Public NotInheritable Class TapeBasicViewer
         Dim position As Integer = offset
         Dim finish As Integer = offset + count
         While position + 4 <= finish
-            Dim lineNumber As Integer = (data(position) << 8) Or data(position + 1)
-            Dim lineEnd As Integer = Math.Min(position + 4 + (data(position + 2) Or (data(position + 3) << 8)), finish)
+            Dim lineNumber As Integer = (CInt(data(position)) << 8) Or data(position + 1)
+            Dim lineEnd As Integer = Math.Min(position + 4 + (data(position + 2) Or (CInt(data(position + 3)) << 8)), finish)
             Dim line As New StringBuilder()
             position += 4
             While position < lineEnd

@@ -3,12 +3,12 @@ Public Class TapeBasicViewerTests
     <Fact>
     Public Sub TapProgramListsAsText()
         Dim program As Byte() = TwoLineProgram()
-        Dim tap As String = WriteTap("basic_test.tap", Header(0, "hello", program.Length, 10, program.Length), Block(255, program))
+        Dim tap As String = WriteTap("basic_test.tap", Header(0, "hello", program.Length, 32768, program.Length), Block(255, program))
 
         Dim listing As String = MelleTix.TapeBasicViewer.ListBasicPrograms(tap)
 
-        Assert.Contains("Program: hello  (LINE 10)", listing)
-        Assert.Contains("  10 PRINT ""HELLO"": GO TO 10" & Environment.NewLine & "  20 BORDER 1" & Environment.NewLine, listing)
+        Assert.Contains("Program: hello" & Environment.NewLine, listing)
+        Assert.Contains("  10 PRINT ""HELLO"": GO TO 10" & Environment.NewLine & "1000 BORDER 1" & Environment.NewLine, listing)
     End Sub
 
     <Fact>

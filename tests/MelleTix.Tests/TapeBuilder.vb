@@ -1,3 +1,6 @@
+' Forms made on several threads at once crash Mono's Windows Forms, so the test classes run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Builds small tape files for the tests.
 Public Module TapeBuilder
 
@@ -51,10 +54,10 @@ Public Module TapeBuilder
         Return path
     End Function
 
-    ' 10 PRINT "HELLO": GO TO 10 and 20 BORDER 1, with an INK control inside the string.
+    ' 10 PRINT "HELLO": GO TO 10 and 1000 BORDER 1, with an INK control inside the string.
     Public Function TwoLineProgram() As Byte()
         Return {0, 10, 21, 0, &HF5, &H22, 16, 2, &H48, &H45, &H4C, &H4C, &H4F, &H22, &H3A, &HEC, &H31, &H30, 14, 0, 0, 10, 0, 0, 13,
-                0, 20, 9, 0, &HE7, &H31, 14, 0, 0, 1, 0, 0, 13}
+                3, &HE8, 9, 0, &HE7, &H31, 14, 0, 0, 1, 0, 0, 13}
     End Function
 
 End Module
