@@ -166,8 +166,9 @@ Partial Public Class FrmMain
 
             Return True
         Catch ex As Exception
-            ' Errors while closing the form are swallowed so the load error message below is
-            ' always shown.
+            ' The load error message is shown first: in standalone mode closing the emulator form
+            ' closes this form too. Errors while closing the form are then swallowed.
+            MessageBox.Show(Me, "Unable to load the selected game or snapshot." & Environment.NewLine & Environment.NewLine & ex.Message, "MelleTix Load Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Try
                 If Not emulatorForm.IsDisposed Then
                     emulatorForm.Close()
@@ -176,7 +177,6 @@ Partial Public Class FrmMain
             Catch
             End Try
 
-            MessageBox.Show(Me, "Unable to load the selected game or snapshot." & Environment.NewLine & Environment.NewLine & ex.Message, "MelleTix Load Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End Try
     End Function

@@ -380,7 +380,7 @@ Partial Public Class FrmMain
             ' The box content is written as RTF under the item's name, replacing any earlier info
             ' file. Plain dropped text is saved in RTF form.
             Dim sInfo As String = sRoot & sDestinationFilename & lblFileName.Text & ".RTF"
-            txtInfo.SaveFile(sInfo)
+            txtInfo.SaveFile(sInfo, RichTextBoxStreamType.RichText)
         End If
     End Sub
 

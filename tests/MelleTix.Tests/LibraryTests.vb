@@ -13,21 +13,32 @@ Public Class LibraryTests
         Return folder & Path.DirectorySeparatorChar
     End Function
 
-    ' Answers the next file dialog titled title with fileName, as a user typing it and pressing Open.
-    Private Shared Sub AnswerFileDialog(title As String, fileName As String)
+    ' Runs answer on the next window titled title once it is open, as a user at that window.
+    Friend Shared Sub WhenFormOpens(title As String, answer As Action(Of Control.ControlCollection))
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
                 For Each dialog As Form In Application.OpenForms
                     If dialog.Text <> title Then Continue For
                     timer.Stop()
-                    Dim controls = dialog.Controls.Cast(Of Control)()
-                    controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                    controls.OfType(Of Button)().First(Function(c) c.Text = "Open").PerformClick()
+                    answer(dialog.Controls)
                     Return
                 Next
             End Sub
         timer.Start()
+    End Sub
+
+    ' Answers the next file dialog titled title with fileName, as a user typing it and pressing Open.
+    Private Shared Sub AnswerFileDialog(title As String, fileName As String)
+        WhenFormOpens(title,
+            Sub(controls)
+                controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                PressButton(controls, "Open")
+            End Sub)
+    End Sub
+
+    Friend Shared Sub PressButton(controls As Control.ControlCollection, text As String)
+        controls.OfType(Of Button)().First(Function(c) c.Text = text).PerformClick()
     End Sub
 
     ' FrmMain loads its tree icons from Application.StartupPath, which under the test host is the
@@ -40,6 +51,15 @@ Public Class LibraryTests
         Next
         Return New MelleTix.FrmMain()
     End Function
+
+    ' Makes library's Game.tap the current 48K item, as selecting it in the tree does.
+    Private Shared Sub SelectGame(form As MelleTix.FrmMain, library As String)
+        Dim current As Object = GetType(MelleTix.FrmMain).GetField("sCurrentItem", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        current.GetType().GetField("RootPath").SetValue(current, "48K")
+        current.GetType().GetField("Name").SetValue(current, "Game")
+        current.GetType().GetField("Tag").SetValue(current, library & "Game.tap")
+        form.lblFileName.Text = "Game"
+    End Sub
 
     <Fact>
     Public Sub ScanNamesNestedFoldersByTheirNames()
@@ -71,13 +91,8 @@ Public Class LibraryTests
             form.FileDirs.Spec48K = library
             form.FileDirs.Thumbnails = "Thumbs" & Path.DirectorySeparatorChar
             form.EmulatorSettings.scrThumbnails = True
-            Dim current As Object = GetType(MelleTix.FrmMain).GetField("sCurrentItem", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-            ' The game as selecting it in the tree sets it.
-            current.GetType().GetField("RootPath").SetValue(current, "48K")
-            current.GetType().GetField("Name").SetValue(current, "Game")
-            current.GetType().GetField("Tag").SetValue(current, library & "Game.tap")
+            SelectGame(form, library)
             GetType(MelleTix.FrmMain).GetField("iPreviewMode", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, 1)
-            form.lblFileName.Text = "Game"
             Invoke(form, "ChangePreviewMode", 0)
 
             AnswerFileDialog("Select file to import", picture)
@@ -86,6 +101,49 @@ Public Class LibraryTests
             Assert.Equal(New Size(7, 5), form.pbPreview.Image.Size)
             form.tsImagePreviewDelete.PerformClick()
             Assert.Empty(Directory.GetFiles(library & "Thumbs"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DroppedInstructionsAreSavedAsRtfAndKeepTheirLines()
+        Dim library As String = NewFolder("library_info")
+        Directory.CreateDirectory(library & "Info")
+        File.WriteAllBytes(library & "Game.tap", {0})
+
+        Using form As MelleTix.FrmMain = NewMainForm()
+            form.FileDirs.Spec48K = library
+            form.FileDirs.Info = "Info" & Path.DirectorySeparatorChar
+            SelectGame(form, library)
+            Dim dropped As New DataObject(DataFormats.Text, "Some instructions" & vbLf & "Line 2")
+            Invoke(form, "TextBoxDrop_DragDrop", form.txtInfo, New DragEventArgs(dropped, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+
+            Assert.StartsWith("{\rtf", File.ReadAllText(library & "Info" & Path.DirectorySeparatorChar & "Game.RTF"))
+            GetType(MelleTix.FrmMain).GetField("iInfoMode", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, 1)
+            Invoke(form, "ChangeInfoMode", 0)
+            Assert.Equal("Some instructions" & vbLf & "Line 2", form.txtInfo.Text.TrimEnd())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnsupportedFileFromTheCommandLineEndsInTheLoadError()
+        Dim notes As String = Path.Combine(Path.GetTempPath(), "notes.txt")
+        File.WriteAllText(notes, "not a tape")
+        Dim answered As Boolean = False
+
+        Using form As MelleTix.FrmMain = NewMainForm()
+            ' As the command line `MelleTix.exe /machine 48k notes.txt` sets them.
+            For Each setting In {("_standaloneMode", CObj(True)), ("_standaloneMachine", "48k"), ("_standaloneFilename", notes)}
+                GetType(MelleTix.FrmMain).GetField(setting.Item1, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, setting.Item2)
+            Next
+            WhenFormOpens("MelleTix Load Error",
+                Sub(controls)
+                    answered = True
+                    PressButton(controls, "OK")
+                End Sub)
+            Invoke(form, "LaunchStandaloneMode")
+
+            Assert.True(answered)
+            Assert.True(form.IsDisposed)
         End Using
     End Sub
 
