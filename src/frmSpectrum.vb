@@ -2032,6 +2032,9 @@ Partial Public Class frmSpectrum
         tapeButton.TextImageRelation = TextImageRelation.Overlay
         tapeButton.AccessibleName = description
         tapeButton.TabStop = False
+        ' A click moves the focus from the button to the transport panel, which no key clicks, so
+        ' keys typed next reach only the Spectrum. Mono's form takes no focus back from a child.
+        AddHandler tapeButton.Click, Sub() _tapeTransportPanel.Focus()
 
         ' The ToolTip is not kept in a field.
         Dim tip As New ToolTip()
@@ -2214,7 +2217,8 @@ Partial Public Class frmSpectrum
 
     ''' <summary>
     ''' Replaces the tape in the running machine. The options follow the same TZX/TAP rule as Load
-    ''' Tape, and the transport panel closes afterwards.
+    ''' Tape, and the transport panel closes afterwards. Cancelling the dialog ejects the tape and
+    ''' leaves the machine as it is with no tape: TZX options hidden and the ROM trap on.
     ''' </summary>
     Private Sub TapeEjectClick(sender As Object, e As EventArgs)
         If _machine Is Nothing Then
@@ -2227,6 +2231,20 @@ Partial Public Class frmSpectrum
             dialog.CheckFileExists = True
 
             If dialog.ShowDialog(Me) <> DialogResult.OK Then
+                _machine.TapeEject()
+                _chkTzxTapeAudio.Checked = False
+                _chkTzxTapeAudio.Visible = False
+                _chkTzxTapeAudio.Enabled = False
+                _chkTurboLoading.Checked = False
+                _chkTurboLoading.Visible = False
+                _chkTurboLoading.Enabled = False
+                _chkSmartTapeLoading.Visible = False
+                _chkSmartTapeLoading.Enabled = False
+                _machine.CPU.SetTapeRomTrapEnabled(True)
+                _tzxTapePlaybackStarted = False
+                _tzxMultiloadArmed = False
+                UpdateTapeTransportUi()
+                UpdateStatusStrip()
                 Exit Sub
             End If
 

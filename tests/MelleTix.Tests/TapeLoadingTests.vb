@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports MelleTix.SpectrumEmulator
 
 Public Class TapeLoadingTests
@@ -77,6 +78,19 @@ Public Class TapeLoadingTests
             machine.RunFrame()
 
             Assert.True(machine.Tape.IsPlaying)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancellingTheEjectDialogEjectsTheTape()
+        Using form As New MelleTix.frmSpectrum()
+            form.LaunchTape(WriteTzx("eject.tzx", Block(255, {1})))
+            LibraryTests.WhenFormOpens("Eject tape or load another tape", Sub(controls) LibraryTests.PressButton(controls, "Cancel"))
+            GetType(MelleTix.frmSpectrum).GetMethod("TapeEjectClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {form, EventArgs.Empty})
+
+            Assert.False(form._activeRuntime.Machine.Tape.IsLoaded)
+            Dim transportLabel = CType(GetType(MelleTix.frmSpectrum).GetField("_tapeStatusLabel", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), Label)
+            Assert.Equal("No tape loaded", transportLabel.Text)
         End Using
     End Sub
 
