@@ -2217,8 +2217,8 @@ Partial Public Class frmSpectrum
 
     ''' <summary>
     ''' Replaces the tape in the running machine. The options follow the same TZX/TAP rule as Load
-    ''' Tape, and the transport panel closes afterwards. Cancelling the dialog ejects the tape and
-    ''' leaves the machine as it is with no tape: TZX options hidden and the ROM trap on.
+    ''' Tape, and the transport panel closes afterwards. Cancelling the dialog ejects the tape; the
+    ''' same rule then hides the TZX options and turns the ROM trap on, and the panel stays open.
     ''' </summary>
     Private Sub TapeEjectClick(sender As Object, e As EventArgs)
         If _machine Is Nothing Then
@@ -2230,33 +2230,22 @@ Partial Public Class frmSpectrum
             dialog.Filter = "Spectrum tape files and ZIP archives (*.tap;*.tzx;*.zip)|*.tap;*.tzx;*.zip|TAP files (*.tap)|*.tap|TZX files (*.tzx)|*.tzx|ZIP archives (*.zip)|*.zip|All files (*.*)|*.*"
             dialog.CheckFileExists = True
 
-            If dialog.ShowDialog(Me) <> DialogResult.OK Then
-                _machine.TapeEject()
-                _chkTzxTapeAudio.Checked = False
-                _chkTzxTapeAudio.Visible = False
-                _chkTzxTapeAudio.Enabled = False
-                _chkTurboLoading.Checked = False
-                _chkTurboLoading.Visible = False
-                _chkTurboLoading.Enabled = False
-                _chkSmartTapeLoading.Visible = False
-                _chkSmartTapeLoading.Enabled = False
-                _machine.CPU.SetTapeRomTrapEnabled(True)
-                _tzxTapePlaybackStarted = False
-                _tzxMultiloadArmed = False
-                UpdateTapeTransportUi()
-                UpdateStatusStrip()
-                Exit Sub
-            End If
+            ' Cancel ejects the tape; the options below then follow the empty deck.
+            Dim ejecting As Boolean = dialog.ShowDialog(Me) <> DialogResult.OK
 
             Try
-                Dim resolvedFileName As String = ZipFileSupport.ResolveFile(dialog.FileName, Me, ".tap", ".tzx")
+                If ejecting Then
+                    _machine.TapeEject()
+                Else
+                    Dim resolvedFileName As String = ZipFileSupport.ResolveFile(dialog.FileName, Me, ".tap", ".tzx")
 
-                If String.IsNullOrEmpty(resolvedFileName) Then
-                    Exit Sub
+                    If String.IsNullOrEmpty(resolvedFileName) Then
+                        Exit Sub
+                    End If
+
+                    _machine.Tape.TapeStop()
+                    _machine.Tape.TapeLoad(resolvedFileName)
                 End If
-
-                _machine.Tape.TapeStop()
-                _machine.Tape.TapeLoad(resolvedFileName)
 
 
                 Dim tzxTapeLoaded As Boolean = _machine.Tape.IsTzx
@@ -2282,7 +2271,8 @@ Partial Public Class frmSpectrum
                 _tzxTapePlaybackStarted = False
                 _tzxMultiloadArmed = False
 
-                _tapeTransportPanel.Visible = False
+                ' After an eject the panel stays open, showing that no tape is loaded.
+                _tapeTransportPanel.Visible = ejecting
                 UpdateTapeTransportUi()
                 UpdateStatusStrip()
             Catch ex As Exception

@@ -52,8 +52,11 @@ Public Class LibraryTests
         Return New MelleTix.FrmMain()
     End Function
 
-    ' Makes library's Game.tap the current 48K item, as selecting it in the tree does.
+    ' Puts Game.tap into library as the 48K folder and makes it the current item, as selecting it
+    ' in the tree does.
     Private Shared Sub SelectGame(form As MelleTix.FrmMain, library As String)
+        File.WriteAllBytes(library & "Game.tap", {0})
+        form.FileDirs.Spec48K = library
         Dim current As Object = GetType(MelleTix.FrmMain).GetField("sCurrentItem", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         current.GetType().GetField("RootPath").SetValue(current, "48K")
         current.GetType().GetField("Name").SetValue(current, "Game")
@@ -82,13 +85,11 @@ Public Class LibraryTests
         Dim library As String = NewFolder("library_images")
         Directory.CreateDirectory(library & "Thumbs")
         Dim picture As String = Path.Combine(Path.GetTempPath(), "import.png")
-        File.WriteAllBytes(library & "Game.tap", {0})
         Using bmp As New Bitmap(7, 5)
             bmp.Save(picture, Imaging.ImageFormat.Png)
         End Using
 
         Using form As MelleTix.FrmMain = NewMainForm()
-            form.FileDirs.Spec48K = library
             form.FileDirs.Thumbnails = "Thumbs" & Path.DirectorySeparatorChar
             form.EmulatorSettings.scrThumbnails = True
             SelectGame(form, library)
@@ -108,10 +109,8 @@ Public Class LibraryTests
     Public Sub DroppedInstructionsAreSavedAsRtfAndKeepTheirLines()
         Dim library As String = NewFolder("library_info")
         Directory.CreateDirectory(library & "Info")
-        File.WriteAllBytes(library & "Game.tap", {0})
 
         Using form As MelleTix.FrmMain = NewMainForm()
-            form.FileDirs.Spec48K = library
             form.FileDirs.Info = "Info" & Path.DirectorySeparatorChar
             SelectGame(form, library)
             Dim dropped As New DataObject(DataFormats.Text, "Some instructions" & vbLf & "Line 2")
