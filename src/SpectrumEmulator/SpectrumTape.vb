@@ -1585,7 +1585,7 @@ Public NotInheritable Class SpectrumTape
 
             If Not _isTzx Then
                 If _blocks.Count = 0 Then Return False
-                Dim tapTarget As Integer = (If(_nextBlockIndex > 0, _nextBlockIndex, 1)) +
+                Dim tapTarget As Integer = SelectedTapeBlockNumber +
                                            (If(direction > 0, 1, -1))
                 If tapTarget < 1 OrElse tapTarget > _blocks.Count Then Return False
                 _playing = False

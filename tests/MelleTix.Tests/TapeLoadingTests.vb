@@ -61,6 +61,26 @@ Public Class TapeLoadingTests
         Assert.Equal(2, tape.SelectedTapeBlockNumber)
         Assert.True(tape.MoveToAdjacentTapeBlock(1, machine.CPU.TotalTStates))
         Assert.Equal(3, tape.SelectedTapeBlockNumber)
+
+        ' On a .tap, NEXT steps from the selected block too, and the ROM loader reads that block.
+        Using form As New MelleTix.frmSpectrum()
+            form.LaunchTape(WriteTap("six.tap", Block(255, {1}), Block(255, {2}), Block(255, {3}), Block(255, {4}), Block(255, {5}), Block(255, {6})))
+            form._activeRuntime.Pause()
+            Dim moveTapeBlock As MethodInfo = GetType(MelleTix.frmSpectrum).GetMethod("MoveTapeBlock", BindingFlags.NonPublic Or BindingFlags.Instance)
+            moveTapeBlock.Invoke(form, {1})
+            moveTapeBlock.Invoke(form, {1})
+            machine = form._activeRuntime.Machine
+            Assert.Equal(3, machine.Tape.SelectedTapeBlockNumber)
+
+            CallLoadBytes(machine, 255, &H8000US, 1)
+            For frame As Integer = 1 To 50
+                machine.RunFrame()
+                If machine.CPU.PC = &H7001US Then Exit For
+            Next
+            Assert.Equal(3, CInt(machine.ReadMemory(&H8000US)))
+            moveTapeBlock.Invoke(form, {-1})
+            Assert.Equal(2, machine.Tape.SelectedTapeBlockNumber)
+        End Using
     End Sub
 
     <Fact>
