@@ -229,10 +229,12 @@ Public NotInheritable Class AyMusicPlaybackEngine
             _running = True
             _audioProvider.ClearBuffer()
         End SyncLock
-        ' Seeking and prefilling run outside the lock. No worker exists yet, so nothing else is
-        ' stepping the CPU.
-        If startPositionSeconds > 0 Then FastForwardToSeconds(startPositionSeconds)
-        FillBufferToTarget()
+        ' Seeking and prefilling run under the lock, so a concurrent Stop waits for them. No
+        ' worker exists yet, so nothing else is stepping the CPU.
+        SyncLock _syncRoot
+            If startPositionSeconds > 0 Then FastForwardToSeconds(startPositionSeconds)
+            FillBufferToTarget()
+        End SyncLock
         SyncLock _syncRoot
             ' Stop may have run during the prefill, and then no worker is started.
             If Not _running Then Return
@@ -290,17 +292,20 @@ Public NotInheritable Class AyMusicPlaybackEngine
     Private Sub WorkerLoop()
         Try
             Do
+                Dim idle = False
                 SyncLock _syncRoot
                     If Not _running Then Exit Do
                     If _paused Then
-                        Thread.Sleep(10)
-                        Continue Do
+                        idle = True
                     End If
                     If _finished Then
-                        Thread.Sleep(10)
-                        Continue Do
+                        idle = True
                     End If
                 End SyncLock
+                If idle Then
+                    Thread.Sleep(10)
+                    Continue Do
+                End If
                 If _audioProvider.BufferedBytes < TargetBufferedBytes Then
                     If Not GenerateAndQueueChunk() Then
                         SyncLock _syncRoot
@@ -449,8 +454,8 @@ Public NotInheritable Class AyMusicPlaybackEngine
             ' This branch handles ports that are not PPI ports, including every port when CPC mode
             ' is off.
             Case 0
-                ' An even port is the beeper, and only bits 3–4 are kept.
-                If (port And CUShort(1)) = 0 Then
+                ' On the Spectrum an even port is the beeper, and only bits 3–4 are kept.
+                If Not _cpcPpiEnabled AndAlso (port And CUShort(1)) = 0 Then
                     _pendingWrites.Enqueue(New AyWriteEvent() With {
                         .TState = _cpu.TotalTStates,
                         .Value = CByte(value And &H18),
