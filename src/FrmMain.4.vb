@@ -105,7 +105,9 @@ Partial Public Class FrmMain
         btnPreviewBack.Visible = False
         btnPreviewNext.Visible = False
         lblFileName.Visible = False
+        Dim imgPrevious As Image = pbPreview.Image
         pbPreview.Image = My.Resources.Spectrum_Emulator_Front_End
+        If imgPrevious IsNot Nothing Then imgPrevious.Dispose()
         ' Reset everything first, so each early Return below leaves the default picture and hidden
         ' controls unless a later step shows them.
         sCurrentItem.PreviewPath = String.Empty
