@@ -137,6 +137,9 @@ Partial Public Class FrmMain
         TreeNodeSelected()
     End Sub
 
+    'Holds the most recent library context menu so it can be released when replaced
+    Private libraryContextMenu As ContextMenuStrip
+
     Private Sub TreeView1_NodeMouseClick(sender As Object, e As TreeNodeMouseClickEventArgs) Handles TreeView1.NodeMouseClick
         '
         'Event handler for right mouse clicks when an item is selected 
@@ -169,7 +172,9 @@ Partial Public Class FrmMain
                 ' Selecting first runs TreeNodeSelected, so the preview matches the node the menu
                 ' acts on.
                 TreeView1.SelectedNode = clicked_node
+                If libraryContextMenu IsNot Nothing Then libraryContextMenu.Dispose()
                 Dim cms As ContextMenuStrip = New ContextMenuStrip()
+                libraryContextMenu = cms
 
                 ' Only the top-level "48K" and "128K" nodes count as root datasets. Nodes with
                 ' those names lower down do not.
@@ -702,8 +707,8 @@ Partial Public Class FrmMain
         If loc > 0 Then
             filetype = Mid(filename, loc)
             ' This is a case-insensitive substring search in the extension list, with a comma
-            ' appended to the list first.
-            If InStr(1, validExtensions.ToUpper + ",", filetype.ToUpper) > 0 Then
+            ' appended to both the list and the extension first.
+            If InStr(1, validExtensions.ToUpper + ",", filetype.ToUpper + ",") > 0 Then
                 result = True
             End If
         End If

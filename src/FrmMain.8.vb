@@ -577,8 +577,9 @@ Public Class FrmMain
     End Sub
 
     ''' <summary>
-    ''' Takes the text from the last dot and looks for it, upper-cased, in the list with a trailing
-    ''' comma added. For example, D:\G\Game.tap gives .TAP. A name without a dot is never valid.
+    ''' Takes the text from the last dot and looks for it, upper-cased and with a comma after it, in
+    ''' the list with a trailing comma added. For example, D:\G\Game.tap gives .TAP. A name
+    ''' without a dot is never valid.
     ''' </summary>
     Public Function IsValidExtension(filename As String) As Boolean
         Dim strAnswer As Boolean = False
@@ -587,7 +588,7 @@ Public Class FrmMain
         Dim ext As String = String.Empty
         If nLoc > 0 Then
             ext = Mid(filename, nLoc)
-            If InStr(1, validExtensions.ToUpper & ",", ext.ToUpper) > 0 Then
+            If InStr(1, validExtensions.ToUpper & ",", ext.ToUpper & ",") > 0 Then
                 strAnswer = True
             End If
         End If
