@@ -271,6 +271,19 @@ Partial Public Class FrmMain
 
             Catch ex As Exception
                 TvSaved = False
+                TreeView1.EndUpdate()
+
+                'the saved treeview could not be read, remove it and rebuild from the folders
+                Try
+                    File.Delete(MelleTixDataPath)
+                Catch
+                End Try
+                'the whole library is rescanned and saved, and any filter is applied below
+                If Not File.Exists(MelleTixDataPath) Then
+                    ReadRomDirs("")
+                Else
+                    MessageBox.Show(Me, "Unable to read the saved game library." & Environment.NewLine & Environment.NewLine & ex.Message, "MelleTix Load Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End If
             End Try
 
             'Filter nodes
@@ -304,7 +317,17 @@ Partial Public Class FrmMain
             End With
 
             'Build autocomplete list          
-            BuildAutocompleteList = False
+            If BuildAutocompleteList Then
+                AutocompleteList.Clear()
+                PopulateAutoCompleteList(TreeView1.Nodes)
+
+                With txtSearch
+                    .AutoCompleteMode = AutoCompleteMode.SuggestAppend
+                    .AutoCompleteSource = AutoCompleteSource.CustomSource
+                    .AutoCompleteCustomSource = AutocompleteList
+                End With
+                BuildAutocompleteList = False
+            End If
 
             'Filter nodes
             FilterNodes(Me.TreeView1.Nodes, "")
@@ -508,7 +531,7 @@ Partial Public Class FrmMain
         Dim childNode As TreeNode
 
         For Each childNode In parentNode.Nodes
-            nodes = childNode
+            nodes.Nodes.Add(New TreeNode(childNode.Text) With {.Tag = childNode.Tag})
             GetAllDescendents(childNode, nodes)
         Next
 
