@@ -266,7 +266,9 @@ Partial Public Class FrmMain
                 sDestinationFilename = FileDirs.Adverts
         End Select
         If sDestinationFilename <> String.Empty Then
+            Dim imgPrevious As Image = pbPreview.Image
             pbPreview.Image = Nothing
+            If imgPrevious IsNot Nothing Then imgPrevious.Dispose()
             ' The box is cleared and allowed to repaint before a load that may block on disk or
             ' network.
             Application.DoEvents()
@@ -299,6 +301,7 @@ Partial Public Class FrmMain
                     sThumbnailSrc = htmlElement.GetAttribute("href").ToString()
                     Exit For
                 Next
+                webControl.Dispose()
                 ' If the HTML has no anchor, nothing is loaded or saved.
                 If sThumbnailSrc <> String.Empty Then
                     ' Thumbnail dropped from Internet
@@ -309,6 +312,7 @@ Partial Public Class FrmMain
                     ' also matches ".gif", so a later call would remove the new file. False keeps
                     ' the image just loaded in the box.
                     DeletePreviewImage(False)
+                    sCurrentItem.PreviewPath = sThumbnailSrc
                     selectedControl.Image.Save(sThumbnailSrc, ImageFormat.Gif)
                     ImagemenuItems(True, True)
                 End If
@@ -317,7 +321,9 @@ Partial Public Class FrmMain
                 If dFile.Length > 0 Then
                     ' Thumbnail dropped from file system
                     Try
-                        selectedControl.Image = Image.FromFile(dFile(0))
+                        Using img As Image = Image.FromFile(dFile(0))
+                            selectedControl.Image = New Bitmap(img)
+                        End Using
                         ' A dropped file is re-encoded to GIF, so the stored preview extension is
                         ' always ".GIF" here.
                         sThumbnailSrc = sRoot & sDestinationFilename & lblFileName.Text & ".GIF"
@@ -369,10 +375,12 @@ Partial Public Class FrmMain
             ' Check if only URL dropped
             If IsValidURL(sData) Then
                 ' URL dropped. Download data and load into text box.
-                Dim client As New HttpClient()
-                ' Result blocks the UI thread until the download finishes.
-                Dim response As HttpResponseMessage = client.GetAsync(sData).Result
-                txtInfo.Text = response.Content.ReadAsStringAsync().Result
+                Using client As New HttpClient()
+                    ' Result blocks the UI thread until the download finishes.
+                    Using response As HttpResponseMessage = client.GetAsync(sData).Result
+                        txtInfo.Text = response.Content.ReadAsStringAsync().Result
+                    End Using
+                End Using
             Else
                 ' Text data dropped. Load into text box
                 txtInfo.Text = sData
@@ -391,9 +399,9 @@ Partial Public Class FrmMain
     End Sub
 
     Private Shared Function IsValidURL(sString As String) As Boolean
-        Dim pattern As String = "http(s)?://([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
-        ' The pattern is not anchored. Any text with an http or https address anywhere in it
-        ' counts as a URL, and the whole dropped text is then fetched as that address.
+        Dim pattern As String = "^http(s)?://([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?$"
+        ' The pattern is anchored. Only text that is an http or https address as a whole
+        ' counts as a URL, and that text is then fetched as the address.
         Return System.Text.RegularExpressions.Regex.IsMatch(sString, pattern)
     End Function
 

@@ -1286,9 +1286,9 @@ Public Class FrmMain
                 Next
             End If
 
-            ' The pattern is unanchored, so text that merely contains an http or https address
-            ' counts as a URL, and the whole text is passed to GetAsync. The request blocks the UI
-            ' thread until it completes.
+            ' The pattern is anchored, so only text that is an http or https address as a whole
+            ' counts as a URL and is passed to GetAsync. The request blocks the UI thread until it
+            ' completes.
             If IsValidURL(strInput) Then
                 Dim client As New HttpClient()
                 Dim response = client.GetAsync(strInput).Result
@@ -1314,7 +1314,7 @@ Public Class FrmMain
     Private Shared Function IsValidURL(ByVal sString As String) As Boolean
 
         Const URL As String =
-        "http(s)?://([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?"
+        "^http(s)?://([\w+?\.\w+])+([a-zA-Z0-9\~\!\@\#\$\%\^\&\*\(\)_\-\=\+\\\/\?\.\:\;\'\,]*)?$"
         Return System.Text.RegularExpressions.Regex.IsMatch(sString, URL)
     End Function
 
