@@ -105,7 +105,9 @@ Public Class FrmViewSCR
                     ' the screen at 256 x 192 like every other format; a zoomed one, such as the main
                     ' window's preview, keeps the double-size rendering.
                     Dim bmScreen As Bitmap = zReader.RenderScreen(If(objPicBox.SizeMode = PictureBoxSizeMode.Normal, 1, 2))
+                    Dim imgPreviousScreen As System.Drawing.Image = objPicBox.Image
                     objPicBox.Image = bmScreen
+                    If imgPreviousScreen IsNot Nothing Then imgPreviousScreen.Dispose()
                 Catch ex As Exception
                 End Try
                 Exit Sub
@@ -151,7 +153,9 @@ Public Class FrmViewSCR
         ' The bitmap is attached before drawing, so a failure part-way through leaves a partly
         ' drawn picture attached.
         bmTemp = New Bitmap(256, 192)
+        Dim imgPrevious As System.Drawing.Image = objPicBox.Image
         objPicBox.Image = bmTemp
+        If imgPrevious IsNot Nothing Then imgPrevious.Dispose()
 
         Dim YPixel As Integer = 0
         Dim xPixel As Integer = 0
@@ -363,12 +367,12 @@ Public Class FrmViewSCR
 
                     ' The file is always written as JPEG, whatever extension is chosen. With no
                     ' picture loaded, Image is Nothing; that exception, like any other here, is
-                    ' swallowed and nothing is saved.
+                    ' shown in a message box and nothing is saved.
                     PictureBox1.Image.Save(sfdImage.FileName, Drawing.Imaging.ImageFormat.Jpeg)
                 End If
             End With
         Catch ex As Exception
-
+            MsgBox("Error: " & ex.Message)
         End Try
     End Sub
 
@@ -476,7 +480,7 @@ Public Class FrmViewSCR
 
             Select Case sHeaderLength
                 Case 23
-                    oZ80Info.Offset = 40
+                    oZ80Info.Offset = 55
                     oZ80Info.Version = 2
                 Case 54
                     oZ80Info.Offset = 86
@@ -703,9 +707,9 @@ Public Class FrmViewSCR
                         If iOffsetData + 4 > btLoadedFile.Length Then
                             Throw New InvalidDataException("Incomplete TZX C64 block.")
                         End If
-                        ' The stored 32-bit length is used as-is here, whereas for 0x18 and 0x19
-                        ' the 4 length bytes are added.
-                        iBlockSizeData = btLoadedFile(iOffsetData) Or (CInt(btLoadedFile(iOffsetData + 1)) << 8) Or (CInt(btLoadedFile(iOffsetData + 2)) << 16) Or (CInt(btLoadedFile(iOffsetData + 3)) << 24)
+                        ' The stored 32-bit length excludes its own 4 bytes, so they are added,
+                        ' as for 0x18 and 0x19.
+                        iBlockSizeData = 4 + (btLoadedFile(iOffsetData) Or (CInt(btLoadedFile(iOffsetData + 1)) << 8) Or (CInt(btLoadedFile(iOffsetData + 2)) << 16) Or (CInt(btLoadedFile(iOffsetData + 3)) << 24))
                     Case &H18, &H19 ' CSW recording and generalized data blocks
                         If iOffsetData + 4 > btLoadedFile.Length Then
                             Throw New InvalidDataException("Incomplete TZX recording block.")
