@@ -171,6 +171,7 @@ Namespace SpectrumEmulator
                             playbackSpeed As Integer)
 
             Dim frameSamples As Integer
+            Dim audioOriginTState As Long
 
             SyncLock _syncRoot
                 ThrowIfDisposed()
@@ -184,6 +185,8 @@ Namespace SpectrumEmulator
                 If _audioOriginTState = Long.MinValue OrElse frameStartTState < _audioOriginTState Then
                     _audioOriginTState = frameStartTState
                 End If
+
+                audioOriginTState = _audioOriginTState
             End SyncLock
 
             Dim frameDurationTStates = frameEndTState - frameStartTState
@@ -200,8 +203,8 @@ Namespace SpectrumEmulator
                 Throw New ArgumentOutOfRangeException(NameOf(playbackSpeed))
             End If
 
-            Dim frameStartRelativeTState As Long = frameStartTState - _audioOriginTState
-            Dim frameEndRelativeTState As Long = frameEndTState - _audioOriginTState
+            Dim frameStartRelativeTState As Long = frameStartTState - audioOriginTState
+            Dim frameEndRelativeTState As Long = frameEndTState - audioOriginTState
 
             ' Sample positions are counted from the audio origin rather than per frame, so
             ' rounding never builds up. A 69,888 T-state frame at 3,500,000 T-states per second
@@ -251,7 +254,7 @@ Namespace SpectrumEmulator
                 ' clock, sample 0 maps to (1 × 3,500,000) \ 88,200 = 39 T-states, about half of
                 ' the roughly 79 T-states one sample spans.
                 Dim tStatesIntoFrame As Long = ((totalSamplesIntoFrame * 2 + 1) * clockTStatesPerSecond) \ (SampleRate * 2)
-                Dim sampleTState As Long = _audioOriginTState + tStatesIntoFrame
+                Dim sampleTState As Long = audioOriginTState + tStatesIntoFrame
 
                 ' Transitions must be in ascending TState order. Any transition at or before the
                 ' sample midpoint takes effect, and transitions beyond the frame's last sample are
@@ -283,8 +286,8 @@ Namespace SpectrumEmulator
                     ' used for beeper transitions.
                     Dim sampleStartTState As Long = (totalSamplesIntoFrame * clockTStatesPerSecond) \ SampleRate
                     Dim sampleEndTState As Long = ((totalSamplesIntoFrame + 1) * clockTStatesPerSecond) \ SampleRate
-                    Dim sampleStartAbsoluteTState As Long = _audioOriginTState + sampleStartTState
-                    Dim sampleEndAbsoluteTState As Long = _audioOriginTState + sampleEndTState
+                    Dim sampleStartAbsoluteTState As Long = audioOriginTState + sampleStartTState
+                    Dim sampleEndAbsoluteTState As Long = audioOriginTState + sampleEndTState
 
                     ' Apply AY writes that occurred before or at sample start
                     While ayWriteIndex < ayWrites_list.Count AndAlso ayWrites_list(ayWriteIndex).TState <= sampleStartAbsoluteTState
