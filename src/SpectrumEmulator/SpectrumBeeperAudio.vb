@@ -187,6 +187,7 @@ Namespace SpectrumEmulator
                                ayEnabled As Boolean,
                                clockTStatesPerSecond As Long,
                                playbackSpeed As Integer)
+            Dim audioOriginTState As Long
             SyncLock _syncRoot
                 ThrowIfDisposed
 
@@ -199,6 +200,7 @@ Namespace SpectrumEmulator
                 If _audioOriginTState = Long.MinValue OrElse frameStartTState < _audioOriginTState Then
                     _audioOriginTState = frameStartTState
                 End If
+                audioOriginTState = _audioOriginTState
 
             End SyncLock
 
@@ -221,8 +223,8 @@ Namespace SpectrumEmulator
             ' sampleRate / clock), so the fractional part carries across frames without drift.
             ' Example: at a clock of 3,500,000, a 69,888 T-state frame yields 880 or 881 samples.
             ' The products fit in a Long only for offsets below about 2.09e14 T-states.
-            Dim frameTimelineStartNS As Long = frameStartTState - _audioOriginTState
-            Dim frameTimelineEndNS As Long = frameEndTState - _audioOriginTState
+            Dim frameTimelineStartNS As Long = frameStartTState - audioOriginTState
+            Dim frameTimelineEndNS As Long = frameEndTState - audioOriginTState
             Dim startSampleTick As Long = frameTimelineStartNS * _sampleRate \ clockTStatesPerSecond
             Dim sampleCount As Integer = CInt(frameTimelineEndNS * _sampleRate \ clockTStatesPerSecond - startSampleTick)
             If sampleCount <= 0 Then
@@ -280,136 +282,134 @@ Namespace SpectrumEmulator
                 While _pendingAyWrites.Count > 0
                     pendingAyWriteScratch.Add(_pendingAyWrites.Dequeue)
                 End While
-            End SyncLock
 
-            If ayWrites IsNot Nothing Then
-                For Each ayWrite In ayWrites
-                    pendingAyWriteScratch.Add(ayWrite)
-                Next
-            End If
-
-            For sampleIndex As Integer = 0 To sampleCount - 1
-                Dim sampleRaw As Double
-                ' Propagate state change.
-                Dim targetTState As Long = _audioOriginTState + fractionalTState
-                Dim currentAyTState As Long = 0
-                Dim nextAyTState As Long = 0
-                Dim nextRemainder As Long = 0
-
-                If ayEnabled Then
-                    currentAyTState = ayCurrentTState
-                    nextRemainder = ayRemainderAcc + ayTStateRemainderStep
-                    nextAyTState = ayCurrentTState + ayTStateStep
-                    If nextRemainder >= _sampleRate Then
-                        nextAyTState += 1
-                        nextRemainder -= _sampleRate
-                    End If
+                If ayWrites IsNot Nothing Then
+                    For Each ayWrite In ayWrites
+                        pendingAyWriteScratch.Add(ayWrite)
+                    Next
                 End If
 
-                ' Transitions must be ascending by absolute TState. A change applies from the
-                ' first sample whose midpoint reaches it. Transitions after the last sample are
-                ' not carried over, so the next frame starts from its own initialState.
-                While transitionIndex < transitionCount AndAlso transitions(transitionIndex).TState <= targetTState
-                    transitionState = transitions(transitionIndex).State
-                    transitionIndex += 1
-                End While
-                ' Output level for each combination of bits 3 and 4.
-                Select Case transitionState And 24
-                    Case 0
-                        sampleRaw = -1.0R
-                    Case 8
-                        sampleRaw = -0.38R
-                    Case 16
-                        sampleRaw = 0.74R
-                    Case Else
-                        sampleRaw = 1.0R
-                End Select
-                Dim sampleScaled As Double = sampleRaw * MaxAmplitude
+                For sampleIndex As Integer = 0 To sampleCount - 1
+                    Dim sampleRaw As Double
+                    ' Propagate state change.
+                    Dim targetTState As Long = audioOriginTState + fractionalTState
+                    Dim currentAyTState As Long = 0
+                    Dim nextAyTState As Long = 0
+                    Dim nextRemainder As Long = 0
 
-                If ayEnabled Then
-                    Dim absStart As Long = _audioOriginTState + currentAyTState
-                    Dim absEnd As Long = _audioOriginTState + nextAyTState
+                    If ayEnabled Then
+                        currentAyTState = ayCurrentTState
+                        nextRemainder = ayRemainderAcc + ayTStateRemainderStep
+                        nextAyTState = ayCurrentTState + ayTStateStep
+                        If nextRemainder >= _sampleRate Then
+                            nextAyTState += 1
+                            nextRemainder -= _sampleRate
+                        End If
+                    End If
 
-                    ' Apply AY register writes that happened before this sample,
-                    ' then integrate the full register path across the sample
-                    ' interval. Startup can produce many tone toggles inside one
-                    ' 44.1 kHz sample; point sampling can straddle or miss a single
-                    ' edge and turn a low AY tone into an apparent envelope.
-                    While pendingAyWriteCount < pendingAyWriteScratch.Count AndAlso
-                          pendingAyWriteScratch(pendingAyWriteCount).TState <= absStart
-                        ' Writes at or before the sample's start only change the register state.
-                        ' They add no area.
-                        Dim pendingWrite As SpectrumULA128K.AyRegisterWrite = pendingAyWriteScratch(pendingAyWriteCount)
-                        pendingAyWriteCount += 1
-                        _aySynth.ApplyRegisterWrite(pendingWrite.Register, pendingWrite.Value, pendingWrite.TState)
+                    ' Transitions must be ascending by absolute TState. A change applies from the
+                    ' first sample whose midpoint reaches it. Transitions after the last sample are
+                    ' not carried over, so the next frame starts from its own initialState.
+                    While transitionIndex < transitionCount AndAlso transitions(transitionIndex).TState <= targetTState
+                        transitionState = transitions(transitionIndex).State
+                        transitionIndex += 1
                     End While
+                    ' Output level for each combination of bits 3 and 4.
+                    Select Case transitionState And 24
+                        Case 0
+                            sampleRaw = -1.0R
+                        Case 8
+                            sampleRaw = -0.38R
+                        Case 16
+                            sampleRaw = 0.74R
+                        Case Else
+                            sampleRaw = 1.0R
+                    End Select
+                    Dim sampleScaled As Double = sampleRaw * MaxAmplitude
 
-                    Dim segmentStart As Long = absStart
-                    Dim areaSum As Double = 0R
-                    Dim sampleSpan As Long = absEnd - absStart
-                    ' A zero span happens only when the clock is below the sample rate. Such
-                    ' samples get no AY contribution.
-                    If sampleSpan > 0 Then
+                    If ayEnabled Then
+                        Dim absStart As Long = audioOriginTState + currentAyTState
+                        Dim absEnd As Long = audioOriginTState + nextAyTState
+
+                        ' Apply AY register writes that happened before this sample,
+                        ' then integrate the full register path across the sample
+                        ' interval. Startup can produce many tone toggles inside one
+                        ' 44.1 kHz sample; point sampling can straddle or miss a single
+                        ' edge and turn a low AY tone into an apparent envelope.
                         While pendingAyWriteCount < pendingAyWriteScratch.Count AndAlso
-                              pendingAyWriteScratch(pendingAyWriteCount).TState < absEnd
-                            ' A write inside the interval splits it. Each part is weighted by its
-                            ' length. Example: in a 79 T-state sample with a write at +30, the sum
-                            ' is avg1*30 + avg2*49, and it is divided by 79.
+                              pendingAyWriteScratch(pendingAyWriteCount).TState <= absStart
+                            ' Writes at or before the sample's start only change the register state.
+                            ' They add no area.
                             Dim pendingWrite As SpectrumULA128K.AyRegisterWrite = pendingAyWriteScratch(pendingAyWriteCount)
-                            Dim eventTState As Long = pendingWrite.TState
-                            If eventTState > segmentStart Then
-                                areaSum += _aySynth.RenderAverage(segmentStart, eventTState) *
-                                           (eventTState - segmentStart)
-                            End If
-                            _aySynth.ApplyRegisterWrite(pendingWrite.Register, pendingWrite.Value, eventTState)
                             pendingAyWriteCount += 1
-                            segmentStart = eventTState
+                            _aySynth.ApplyRegisterWrite(pendingWrite.Register, pendingWrite.Value, pendingWrite.TState)
                         End While
 
-                        If segmentStart < absEnd Then
-                            areaSum += _aySynth.RenderAverage(segmentStart, absEnd) *
-                                       (absEnd - segmentStart)
+                        Dim segmentStart As Long = absStart
+                        Dim areaSum As Double = 0R
+                        Dim sampleSpan As Long = absEnd - absStart
+                        ' A zero span happens only when the clock is below the sample rate. Such
+                        ' samples get no AY contribution.
+                        If sampleSpan > 0 Then
+                            While pendingAyWriteCount < pendingAyWriteScratch.Count AndAlso
+                                  pendingAyWriteScratch(pendingAyWriteCount).TState < absEnd
+                                ' A write inside the interval splits it. Each part is weighted by its
+                                ' length. Example: in a 79 T-state sample with a write at +30, the sum
+                                ' is avg1*30 + avg2*49, and it is divided by 79.
+                                Dim pendingWrite As SpectrumULA128K.AyRegisterWrite = pendingAyWriteScratch(pendingAyWriteCount)
+                                Dim eventTState As Long = pendingWrite.TState
+                                If eventTState > segmentStart Then
+                                    areaSum += _aySynth.RenderAverage(segmentStart, eventTState) *
+                                               (eventTState - segmentStart)
+                                End If
+                                _aySynth.ApplyRegisterWrite(pendingWrite.Register, pendingWrite.Value, eventTState)
+                                pendingAyWriteCount += 1
+                                segmentStart = eventTState
+                            End While
+
+                            If segmentStart < absEnd Then
+                                areaSum += _aySynth.RenderAverage(segmentStart, absEnd) *
+                                           (absEnd - segmentStart)
+                            End If
+
+                            sampleScaled += (areaSum / sampleSpan) * AyMixAmplitude
                         End If
-
-                        sampleScaled += (areaSum / sampleSpan) * AyMixAmplitude
                     End If
-                End If
 
-                ' CShort throws OverflowException outside the Short range, so the value is clamped
-                ' first.
-                If sampleScaled > Short.MaxValue Then
-                    sampleScaled = Short.MaxValue
-                End If
-                If sampleScaled < Short.MinValue Then
-                    sampleScaled = Short.MinValue
-                End If
+                    ' CShort throws OverflowException outside the Short range, so the value is clamped
+                    ' first.
+                    If sampleScaled > Short.MaxValue Then
+                        sampleScaled = Short.MaxValue
+                    End If
+                    If sampleScaled < Short.MinValue Then
+                        sampleScaled = Short.MinValue
+                    End If
 
-                outputBuffer(sampleIndex) = CShort(sampleScaled)
+                    outputBuffer(sampleIndex) = CShort(sampleScaled)
 
-                ' Advance Bresenham position for the next sample.
+                    ' Advance Bresenham position for the next sample.
+                    If ayEnabled Then
+                        ayCurrentTState = nextAyTState
+                        ayRemainderAcc = nextRemainder
+                    End If
+
+                    fractionalTState += sampleTickStep
+                    fractionalTStateRemainder += sampleTickRemainderStep
+                    If fractionalTStateRemainder >= denominator Then
+                        fractionalTState += 1
+                        fractionalTStateRemainder -= denominator
+                    End If
+                Next
+
+                ' Writes at or after the last sample's end are kept for the next frame. When AY is
+                ' disabled they are dropped, and so are the ones dequeued above.
                 If ayEnabled Then
-                    ayCurrentTState = nextAyTState
-                    ayRemainderAcc = nextRemainder
-                End If
-
-                fractionalTState += sampleTickStep
-                fractionalTStateRemainder += sampleTickRemainderStep
-                If fractionalTStateRemainder >= denominator Then
-                    fractionalTState += 1
-                    fractionalTStateRemainder -= denominator
-                End If
-            Next
-
-            ' Writes at or after the last sample's end are kept for the next frame. When AY is
-            ' disabled they are dropped, and so are the ones dequeued above.
-            If ayEnabled Then
-                SyncLock _syncRoot
                     While pendingAyWriteCount < pendingAyWriteScratch.Count
                         _pendingAyWrites.Enqueue(pendingAyWriteScratch(pendingAyWriteCount))
                         pendingAyWriteCount += 1
                     End While
-                End SyncLock
-            End If
+                End If
+            End SyncLock
 
             ' At higher playback speeds each group of playbackSpeed samples is
             ' averaged into one, so the block plays for the same real time.
@@ -436,7 +436,7 @@ Namespace SpectrumEmulator
             End If
 
 
-            ' The lock was released while rendering. A Stop or Dispose in the meantime discards
+            ' The lock was released after rendering. A Stop or Dispose in the meantime discards
             ' this block.
             SyncLock _syncRoot
                 If _disposed OrElse Not _started Then
