@@ -121,7 +121,9 @@ Namespace SpectrumEmulator
                     Exit Property
                 End If
                 If value = 1 Then
-                    _beeperAudio.Start()
+                    If IsRunning AndAlso Not (Volatile.Read(_turboLoadingEnabled) AndAlso _machine.Tape.IsTzx AndAlso _machine.Tape.IsPlaying) Then
+                        _beeperAudio.Start()
+                    End If
                 Else
                     _beeperAudio.Stop()
                 End If
@@ -196,6 +198,7 @@ Namespace SpectrumEmulator
             Try
                 _beeperAudio.ConfigureAy(_machine.AyEnabled, _machine.ULA128K.GetAyRegistersCopy(), _machine.CPU.TotalTStates)
                 _beeperAudio.Start()
+                _audioSpeedNormal = True
             Catch ex As Exception
                 ' Rolling back _running leaves IsRunning false, so a later Start can retry from
                 ' scratch.
