@@ -624,11 +624,11 @@ Public Class SpectrumMachine
     End Function
 
     ''' <summary>
-    ''' Loads SP from the word at &amp;H5D3D (low) and &amp;H5D3E (high) before the RET. The return
+    ''' Loads SP from the word at &amp;H5C3D (low) and &amp;H5C3E (high) before the RET. The return
     ''' then goes to the address on that stack rather than to the loader's caller.
     ''' </summary>
     Private Sub ReturnFromTapeTrapError()
-        Dim errorStack = CUShort(ReadMemory(&H5D3D) Or (CInt(ReadMemory(&H5D3E)) << 8))
+        Dim errorStack = CUShort(ReadMemory(&H5C3D) Or (CInt(ReadMemory(&H5C3E)) << 8))
         _spectrumCpu.SP = errorStack
         ReturnFromTapeTrap()
     End Sub
@@ -1034,6 +1034,7 @@ Public Class SpectrumMachine
         If snapshotReader.Memory Is Nothing OrElse snapshotReader.Memory.Length <> SpectrumRamSize48K Then
             Throw New InvalidDataException("The snapshot does not contain a complete 48K RAM image.")
         End If
+        SetMachineModel(SpectrumModel.Spectrum48K)
         Buffer.BlockCopy(snapshotReader.Memory, 0, _spectrumRam48K, 0, SpectrumRamSize48K)
         _interface1RomPaged = False
         _mgtRomPaged = False
@@ -1059,6 +1060,12 @@ Public Class SpectrumMachine
     Private Sub LoadSnaSnapshot(filename As String)
         Dim snapshotReader As New SnaReader()
         snapshotReader.Load(filename)
+        SetMachineModel(SpectrumModel.Spectrum48K)
+        _interface1RomPaged = False
+        _mgtRomPaged = False
+        _mgtRom = Nothing
+        _mgtRam = Nothing
+        _mgtRomRamSwapped = False
         Buffer.BlockCopy(snapshotReader.Memory, 0, _spectrumRam48K, 0, SpectrumRamSize48K)
         ' SNA registers are repacked into a Z80Header so the CPU has one load path. The high byte
         ' of each pair goes to the first-named register.
@@ -1238,7 +1245,7 @@ Public Class SpectrumMachine
             _framebufferNextLine += 1
         End While
 
-        Buffer.BlockCopy(_framebuffer, 0, _completedFramebuffer, 0, _framebuffer.Length)
+        Buffer.BlockCopy(_framebuffer, 0, _completedFramebuffer, 0, _completedFramebuffer.Length)
     End Sub
 
 
