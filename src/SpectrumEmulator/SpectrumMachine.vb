@@ -1417,6 +1417,7 @@ Public Class SpectrumMachine
 			Throw New InvalidDataException("The snapshot does not contain a complete 48K RAM image.")
 		End If
 		Buffer.BlockCopy(reader.Memory, 0, _spectrumRam48K, 0, SpectrumRamSize48K)
+		SetMachineModel(SpectrumModel.Spectrum48K)
 
 		If reader.Hardware = z80Reader.SpectrumHardware.SpectrumSamRam Then
 			If reader.SamRamShadowMemory Is Nothing OrElse reader.SamRamShadowMemory.Length <> SpectrumRomSize128K Then
@@ -1480,6 +1481,12 @@ Public Class SpectrumMachine
 		Dim reader As New SnaReader()
 		reader.Load(filename)
 		Buffer.BlockCopy(reader.Memory, 0, _spectrumRam48K, 0, SpectrumRamSize48K)
+		SetMachineModel(SpectrumModel.Spectrum48K)
+		_interface1RomPaged = False
+		_mgtRomPaged = False
+		_mgtRom = Nothing
+		_mgtRam = Nothing
+		_mgtRomRamSwapped = False
 		Dim header48K As New z80Reader.Z80Header() With {
 			.A = CByte((reader.AF >> 8) And &HFF),
 			.F = CByte(reader.AF And &HFF),
@@ -1693,7 +1700,7 @@ Public Class SpectrumMachine
 		Loop
 		' The completed copy is taken only after all 312 lines exist. RenderCompletedFrame
 		' therefore never shows a half-drawn frame.
-		Buffer.BlockCopy(_framebuffer, 0, _completedFramebuffer, 0, _framebuffer.Length)
+		Buffer.BlockCopy(_framebuffer, 0, _completedFramebuffer, 0, _completedFramebuffer.Length)
 	End Sub
 	''' <summary>
 	''' Runs a full frame worth of CPU cycles (according to the current machine model) then
