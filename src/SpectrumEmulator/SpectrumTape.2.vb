@@ -45,7 +45,7 @@ Public NotInheritable Class SpectrumTape
         StopTape
         StopTape48KOnly
         Hold
-        Toggle = Hold
+        Toggle
         Branch
     End Enum
 
@@ -197,6 +197,8 @@ Public NotInheritable Class SpectrumTape
             _isTzx = tzx
             _fileName = filename
             _blockCount = count
+            _tapeAudioTransitions.Clear()
+            ResetPositionLocked()
         End SyncLock
     End Sub
 
@@ -1211,7 +1213,7 @@ Public NotInheritable Class SpectrumTape
     End Sub
 
     Private Shared Sub AddToggle(segments As List(Of TapeSegment))
-        segments.Add(New TapeSegment() With {.Duration = 0, .Mode = SegmentMode.Hold})
+        segments.Add(New TapeSegment() With {.Duration = 0, .Mode = SegmentMode.Toggle})
     End Sub
 
     Private Shared Sub AddStopTape(segments As List(Of TapeSegment))
@@ -1250,7 +1252,7 @@ Public NotInheritable Class SpectrumTape
                     If segment.Duration <= 0 Then
                         RecordTapeAudioTransitionLocked(Math.Max(0, _lastTState), _earLevel)
                     End If
-                Case SegmentMode.Hold
+                Case SegmentMode.Toggle
                     _earLevel = Not _earLevel
                     If segment.Duration <= 0 Then
                         RecordTapeAudioTransitionLocked(Math.Max(0, _lastTState), _earLevel)

@@ -28,7 +28,7 @@ Public NotInheritable Class SpectrumTape
         StopTape
         StopTape48KOnly
         Hold
-        Toggle = Hold
+        Toggle
         Branch
     End Enum
 
@@ -1429,7 +1429,7 @@ Public NotInheritable Class SpectrumTape
     End Sub
 
     Private Shared Sub AddToggle(segments As List(Of TapeSegment))
-        segments.Add(New TapeSegment() With {.Duration = 0, .Mode = SegmentMode.Hold})
+        segments.Add(New TapeSegment() With {.Duration = 0, .Mode = SegmentMode.Toggle})
     End Sub
 
     Private Shared Sub AddStopTape(segments As List(Of TapeSegment))
@@ -1470,7 +1470,7 @@ Public NotInheritable Class SpectrumTape
                     If current.Duration <= 0 Then
                         RecordTapeAudioTransitionLocked(Math.Max(0L, _lastTState), _earLevel)
                     End If
-                Case SegmentMode.Hold
+                Case SegmentMode.Toggle
                     _earLevel = Not _earLevel
                     If current.Duration <= 0 Then
                         RecordTapeAudioTransitionLocked(Math.Max(0L, _lastTState), _earLevel)
