@@ -740,7 +740,7 @@ Public Class SpectrumULA
     Public Sub TraceUlaRead(tState As Long, pc As UInt16, cpuAf As UInt16, bc As UInt16, port As UInt16, value As Byte)
         If (port And &H1) <> 0 Then Return
         Dim frameTState = CInt(tState Mod FrameTStates)
-        Dim record As New UlaReadRecord With {.TState = tState, .PC = pc, .AF = cpuAf, .BC = bc, .Port = port, .Value = value, .RawResult = _lastFeRawResult, .RowMask = CByte((Not port And &HFF)), .Row7 = _lastFeRow7, .Scanline = frameTState \ TStatesPerScanline, .TStateInScanline = frameTState Mod TStatesPerScanline}
+        Dim record As New UlaReadRecord With {.TState = tState, .PC = pc, .AF = cpuAf, .BC = bc, .Port = port, .Value = value, .RawResult = _lastFeRawResult, .RowMask = CByte((Not (port >> 8)) And &HFF), .Row7 = _lastFeRow7, .Scanline = frameTState \ TStatesPerScanline, .TStateInScanline = frameTState Mod TStatesPerScanline}
         ' Overwrite the oldest entry when the circular buffer is full.
         _ulaReadRecords(_ulaReadTraceNext) = record
         _ulaReadTraceNext = (_ulaReadTraceNext + 1) Mod UlaReadTraceCapacity
