@@ -214,11 +214,13 @@ Namespace SpectrumEmulator
         Private Sub TraceSpaceEndToEnd(ByVal text As String)
             ' Unlike the keyboard traces, this one stops taking lines once full and keeps the
             ' earliest ones until cleared.
-            If _spaceEndToEndTrace.Length >= SpaceEndToEndTraceLimit Then
-                Return
-            End If
+            SyncLock _spaceEndToEndTrace
+                If _spaceEndToEndTrace.Length >= SpaceEndToEndTraceLimit Then
+                    Return
+                End If
 
-            _spaceEndToEndTrace.AppendLine(Date.Now.ToString("HH:mm:ss.fff") & " " & text)
+                _spaceEndToEndTrace.AppendLine(Date.Now.ToString("HH:mm:ss.fff") & " " & text)
+            End SyncLock
         End Sub
 
         Public ReadOnly Property KeyboardTrace As String
@@ -683,7 +685,7 @@ Namespace SpectrumEmulator
                 .Port = port,
                 .Value = value,
                 .RawResult = _lastFeRawResult,
-                .RowMask = CByte((Not port) And &HFF),
+                .RowMask = CByte(((Not port) >> 8) And &HFF),
                 .Row7 = _lastFeRow7,
                 .Scanline = frameTState \ TStatesPerScanline,
                 .TStateInScanline = frameTState Mod TStatesPerScanline
