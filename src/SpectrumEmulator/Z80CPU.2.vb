@@ -1100,9 +1100,9 @@ Public Class Z80CPU
                 CompleteInstructionTiming(4)
                 Return 4
             Case &H10US
-                ' This is the DJNZ opcode address. A taken jump costs 13 = 4+3+1+5, and one not
+                ' This is the DJNZ displacement address. A taken jump costs 13 = 4+3+1+5, and one not
                 ' taken costs 8.
-                Dim instructionPC As UShort = CUShort((PC - 1) And &HFFFF)
+                Dim instructionPC As UShort = PC
                 Dim displacement As SByte = CIntToSByte(FetchByte())
                 B = CByte((B - 1) And &HFF)
                 AdvanceContendedInternalTStates(1, CurrentIRBusAddress)
@@ -1808,6 +1808,13 @@ Public Class Z80CPU
         modifiesFlags(&H29) = True
         modifiesFlags(&H39) = True
         modifiesFlags(&HFE) = True
+        modifiesFlags(&HC6) = True
+        modifiesFlags(&HCE) = True
+        modifiesFlags(&HD6) = True
+        modifiesFlags(&HDE) = True
+        modifiesFlags(&HE6) = True
+        modifiesFlags(&HEE) = True
+        modifiesFlags(&HF6) = True
 
         For opcode As Integer = &H80 To &HBF
             modifiesFlags(opcode) = True
@@ -1850,7 +1857,7 @@ Public Class Z80CPU
                 Case &H9, &H19, &H29, &H39
                     Return True
                 Case Else
-                    Return False
+                    Return _instructionModifiesFlags(opcode)
             End Select
 
         End If
@@ -1994,7 +2001,7 @@ Public Class Z80CPU
                 Return 10
             Case &H34US, &H35US
                 ' The displacement's address; its 5 internal t-states give 23 = 4+4+3+5+3+1+3.
-                Dim instructionPC As UShort = CUShort((PC - 1) And &HFFFF)
+                Dim instructionPC As UShort = PC
                 Dim displacement As SByte = CIntToSByte(FetchByte())
                 Dim address As UShort = IndexAddress(indexValue, displacement)
                 AdvanceContendedInternalTStates(5, instructionPC)
@@ -2012,7 +2019,7 @@ Public Class Z80CPU
             Case &H36US
                 Dim displacement As SByte = CIntToSByte(FetchByte())
                 Dim address As UShort = IndexAddress(indexValue, displacement)
-                Dim instructionPC As UShort = CUShort((PC - 1) And &HFFFF)
+                Dim instructionPC As UShort = PC
                 Dim value As Byte = FetchByte()
                 ' The 2 internal t-states are contended against the address of n, giving 19.
                 AdvanceContendedInternalTStates(2, instructionPC)
@@ -2186,6 +2193,7 @@ Public Class Z80CPU
                         result = CByte(CUInt(value) >> 1)
                         SetCBFlags(result, CByte(value And &H1))
                 End Select
+                AdvanceContendedInternalTStates(1, address)
                 WriteMemory(address, result)
                 ' Rotate, shift, RES and SET results are also copied into the register named by
                 ' bits 0-2, unless those bits are 6.
@@ -2780,10 +2788,10 @@ Public Class Z80CPU
 
     Private Sub BlockIN(direction As Integer, repeat As Boolean)
         Dim originalBC As Integer = BC
-        ' B is decremented before the port read, so the port's high byte is B - 1. Example: B =
-        ' &H01 and C = &HFE read port &H00FE. The 16 t-states are 4+4+1+4+3.
-        Dim initialB As Byte = CByte((B - 1) And &HFF)
-        Dim port As UShort = CUShort((CUInt(initialB) << 8) Or CUInt(C))
+        ' B is decremented after the port read, so the port's high byte is the original B. For
+        ' example, B = &H01 and C = &HFE read port &H01FE. The 16 t-states are 4+4+1+4+3.
+        Dim decrementedB As Byte = CByte((B - 1) And &HFF)
+        Dim port As UShort = CUShort((CUInt(B) << 8) Or CUInt(C))
         Dim destination As UShort = HL
         Dim busAddress As UShort = CUShort((CUInt(I) << 8) Or CUInt(R))
         AdvanceContendedInternalTStates(1, busAddress)
@@ -2791,7 +2799,7 @@ Public Class Z80CPU
         Dim value As Byte = ReadPort(port)
         WriteMemory(destination, value)
         HL = CUShort((HL + direction) And &HFFFF)
-        B = initialB
+        B = decrementedB
         ' MEMPTR is based on the original BC plus or minus 1, before B changed.
         MEMPTR = CUShort((originalBC + direction) And &HFFFF)
         UpdateBlockIOFlags(value, direction, True)
