@@ -1368,17 +1368,17 @@ Namespace SpectrumEmulator
                     CompleteInstructionTiming(4)
                     Return 4
                 Case &H10
-                    Dim instructionPC As UInt16 = CUShort((PC - 1) And &HFFFF)
+                    Dim displacementPC As UInt16 = PC
                     Dim displacement As SByte = CIntToSByte(FetchByte())
                     ' B decrements before the extra cycle. 4 + 3 + 1 = 8 when not taken. A taken
-                    ' branch adds 5 cycles contended at the DJNZ opcode's address, giving 13.
+                    ' branch adds 5 cycles contended at the displacement's address, giving 13.
                     B = CByte((B - 1) And &HFF)
                     AdvanceContendedInternalTStates(1, CurrentIRBusAddress())
                     If B <> 0 Then
                         _im0PcControlTransfer = True
                         PC = CUShort((PC + displacement) And &HFFFF)
                         MEMPTR = PC
-                        Dim busAddress As UInt16 = instructionPC
+                        Dim busAddress As UInt16 = displacementPC
                         AdvanceContendedInternalTStates(5, busAddress)
                         CompleteInstructionTiming(13)
                         Return 13
@@ -2118,6 +2118,13 @@ Namespace SpectrumEmulator
             modifies(&H39) = True ' ADD HL,SP
 
             modifies(&HFE) = True ' CP n
+            modifies(&HC6) = True ' ADD A,n
+            modifies(&HCE) = True ' ADC A,n
+            modifies(&HD6) = True ' SUB n
+            modifies(&HDE) = True ' SBC A,n
+            modifies(&HE6) = True ' AND n
+            modifies(&HEE) = True ' XOR n
+            modifies(&HF6) = True ' OR n
             For opcode As Integer = &H80 To &HBF
                 modifies(opcode) = True
             Next
@@ -2159,7 +2166,7 @@ Namespace SpectrumEmulator
                     Case &H9, &H19, &H29, &H39
                         Return True
                     Case Else
-                        Return False
+                        Return _instructionModifiesFlags(opcode)
                 End Select
             End If
 
@@ -2329,7 +2336,7 @@ Namespace SpectrumEmulator
                 ' The 5 internal cycles are contended at the displacement byte's address. 4 + 4 +
                 ' 3 + 5 + 3 + 1 + 3 = 23, and MEMPTR becomes the effective address.
                 Case &H34, &H35
-                    Dim displacementPC As UInt16 = CUShort((PC - 1) And &HFFFF)
+                    Dim displacementPC As UInt16 = PC
                     Dim displacement As SByte = CIntToSByte(FetchByte())
                     Dim address As UInt16 = IndexAddress(indexValue, displacement)
                     AdvanceContendedInternalTStates(5, displacementPC)
@@ -2349,7 +2356,7 @@ Namespace SpectrumEmulator
                 Case &H36
                     Dim displacement As SByte = CIntToSByte(FetchByte())
                     Dim address As UInt16 = IndexAddress(indexValue, displacement)
-                    Dim immediatePC As UInt16 = CUShort((PC - 1) And &HFFFF)
+                    Dim immediatePC As UInt16 = PC
                     Dim value As Byte = FetchByte()
                     AdvanceContendedInternalTStates(2, immediatePC)
                     WriteMemory(address, value)
@@ -2527,6 +2534,7 @@ Namespace SpectrumEmulator
                             result = CByte(value >> 1)
                             SetCBFlags(result, If(carry, 1, 0))
                     End Select
+                    AdvanceContendedInternalTStates(1, address)
                     WriteMemory(address, result)
                     ' The result is also copied into the register named by the low three bits,
                     ' unless they are 6.
@@ -3334,7 +3342,7 @@ Namespace SpectrumEmulator
             If sum > &HFFFF Then F = CByte(F Or FlagC)
 
             F = CByte(F Or ((result >> 8) And (Flag5 Or Flag3)))
-            MEMPTR = CUShort((hlValue And &HFF00US) Or ((hlValue + 1) And &HFF))
+            MEMPTR = CUShort((hlValue + 1) And &HFFFF)
 
             HL = result
         End Sub
@@ -3362,7 +3370,7 @@ Namespace SpectrumEmulator
             If diff < 0 Then F = CByte(F Or FlagC)
 
             F = CByte(F Or ((result >> 8) And (Flag5 Or Flag3)))
-            MEMPTR = CUShort((hlValue And &HFF00US) Or ((hlValue + 1) And &HFF))
+            MEMPTR = CUShort((hlValue + 1) And &HFFFF)
 
             HL = result
         End Sub
@@ -3629,7 +3637,7 @@ Namespace SpectrumEmulator
 
             F = CByte(F Or (CByte(result >> 8) And (Flag5 Or Flag3)))
 
-            MEMPTR = CUShort((hlValue And &HFF00US) Or ((hlValue + 1) And &HFF))
+            MEMPTR = CUShort((hlValue + 1) And &HFFFF)
 
             HL = result
         End Sub
