@@ -249,9 +249,10 @@ Public Class z80Reader
         End If
 
         Dim headerEnd As Integer = 32 + headerLength
-        ' A header longer than the file returns without loading memory. Version stays Version1
-        ' from Reset, Hardware stays Unknown and Memory stays all zero.
-        If headerEnd > data.Length Then Return
+        ' A header longer than the file is rejected as corrupt.
+        If headerEnd > data.Length Then
+            Throw New IO.InvalidDataException("The Z80 extended header is longer than the file.")
+        End If
 
         Header.PC = ReadWord(data, 32)
         Header.HardwareByte = data(34)
@@ -569,6 +570,8 @@ Public Class z80Reader
             screenOffset = If((Header.Paging7FFD And &H8) <> 0, 7, 5) * 16384
         End If
 
+        Dim flashInverted As Boolean = (Environment.TickCount \ 500) Mod 2 = 1
+
         For y = 0 To 191
             For x = 0 To 255
                 Dim pixelAddress As Integer = GetPixelAddress(x, y)
@@ -602,7 +605,7 @@ Public Class z80Reader
 
                 ' Flashing cells swap ink and paper every 500 ms of TickCount. Only the phase at
                 ' call time is drawn.
-                If isFlashing AndAlso (Environment.TickCount \ 500) Mod 2 = 1 Then
+                If isFlashing AndAlso flashInverted Then
                     isForeground = Not isForeground
                 End If
 
