@@ -244,7 +244,7 @@ Public Class z80Reader
         ' itself starts at offset 32.
         Dim extendedLength = ReadWord(data, 30)
         If extendedLength < 23 Then Throw New IO.InvalidDataException("Invalid Z80 extended header length.")
-        If 32 + extendedLength > data.Length Then Return
+        If 32 + extendedLength > data.Length Then Throw New IO.InvalidDataException("The Z80 extended header is longer than the file.")
 
         Header.PC = ReadWord(data, 32)
         Header.HardwareByte = data(34)
@@ -538,6 +538,8 @@ Public Class z80Reader
             screenBase = If((Header.Paging7FFD And &H8) <> 0, 7, 5) * 16384
         End If
 
+        Dim flashInverted = (Environment.TickCount \ 500) Mod 2 = 1
+
         For y = 0 To 191
             For x = 0 To 255
                 Dim pixelAddress = GetPixelAddress(x, y)
@@ -572,9 +574,9 @@ Public Class z80Reader
 
                 Dim isInk = ((lineData >> (bitIndex And 7)) And &H1) <> 0
 
-                ' The flash phase flips every 500 ms and is read separately for each pixel, so one
-                ' render can catch both phases.
-                If isFlashing AndAlso (Environment.TickCount \ 500) Mod 2 = 1 Then isInk = Not isInk
+                ' The flash phase flips every 500 ms and is read once per render, so the whole
+                ' image uses one phase.
+                If isFlashing AndAlso flashInverted Then isInk = Not isInk
 
                 Dim pixelColour = SpectrumColour(If(isInk, ink, paper))
 
