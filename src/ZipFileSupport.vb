@@ -39,10 +39,11 @@ Friend NotInheritable Class ZipFileSupport
                                                                     ).OrderBy(Function(entry) entry.FullName, StringComparer.OrdinalIgnoreCase).ToList()
 
                 For Each candidate In entries
+                    Dim tempFile As String = Nothing
                     Try
-                        ' Each attempt writes a new uniquely named temp file, which is not deleted
-                        ' here.
-                        Dim tempFile = ExtractEntryToTemp(candidate)
+                        ' Each attempt writes a new uniquely named temp file, which is deleted
+                        ' once the attempt finishes.
+                        tempFile = ExtractEntryToTemp(candidate)
                         ' Cleared first so an image left from an earlier candidate or call is not
                         ' mistaken for success.
                         pictureBox.Image = Nothing
@@ -55,6 +56,14 @@ Friend NotInheritable Class ZipFileSupport
                         End If
                     Catch
                         ' Ignore candidate entries that cannot be decoded and try the next one.
+                    Finally
+                        If tempFile IsNot Nothing Then
+                            Try
+                                IO.File.Delete(tempFile)
+                            Catch
+                                ' The temp file may still be in use; leave it in place.
+                            End Try
+                        End If
                     End Try
                 Next
 
