@@ -173,6 +173,7 @@ Public Class frmSpectrum
         _fullScreenRequested = True
         Volatile.Write(_pendingFullScreenRequest, True)
         If IsHandleCreated AndAlso Visible Then
+            Volatile.Write(_pendingFullScreenRequest, False)
             QueueFullScreenTransition()
             Return
         End If
@@ -181,6 +182,7 @@ Public Class frmSpectrum
             If TypeOf frm Is frmSpectrum AndAlso frm IsNot Me AndAlso frm.Visible Then
                 Dim spectrumForm = DirectCast(frm, frmSpectrum)
                 spectrumForm._fullScreenRequested = True
+                Volatile.Write(_pendingFullScreenRequest, False)
                 spectrumForm.QueueFullScreenTransition()
                 Return
             End If
@@ -404,6 +406,7 @@ Public Class frmSpectrum
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
 
             Try
+                StopAutomaticTapeLoad()
                 StopAndDisposeRuntime()
                 Dim FileName = dialog.FileName
                 LaunchSnapshot(FileName)
@@ -736,6 +739,8 @@ Public Class frmSpectrum
                 StopAndDisposeRuntime()
             End If
             _activeRuntime = value
+            _isPaused = False
+            _btnStartPause.Text = "Pause"
             If _cmbSpeed.SelectedIndex >= 0 Then
                 _activeRuntime.SpeedMultiplier = GetSelectedSpeedMultiplier()
             End If
@@ -1542,13 +1547,15 @@ Public Class frmSpectrum
         ' Keys are released while the runtime still exists. Handlers are detached after pausing,
         ' so no frame or error event reaches the form from a disposed runtime.
         ReleaseAllSpectrumKeys()
-        If _activeRuntime IsNot Nothing Then
-            _activeRuntime.Pause()
-            RemoveHandler _activeRuntime.FrameCompleted, AddressOf FrameCompleted
-            RemoveHandler _activeRuntime.RuntimeError, AddressOf RuntimeError
-            _activeRuntime.Dispose()
-            _activeRuntime = Nothing
-        End If
+        SyncLock _keyboardStateSync
+            If _activeRuntime IsNot Nothing Then
+                _activeRuntime.Pause()
+                RemoveHandler _activeRuntime.FrameCompleted, AddressOf FrameCompleted
+                RemoveHandler _activeRuntime.RuntimeError, AddressOf RuntimeError
+                _activeRuntime.Dispose()
+                _activeRuntime = Nothing
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>

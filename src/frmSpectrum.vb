@@ -289,6 +289,7 @@ Partial Public Class frmSpectrum
         Threading.Volatile.Write(_pendingFullScreenRequest, True)
 
         If IsHandleCreated AndAlso Visible Then
+            Threading.Volatile.Write(_pendingFullScreenRequest, False)
             QueueFullScreenTransition()
             Return
         End If
@@ -298,6 +299,7 @@ Partial Public Class frmSpectrum
 
             If spectrumForm IsNot Nothing AndAlso Not ReferenceEquals(spectrumForm, Me) AndAlso spectrumForm.Visible Then
                 spectrumForm._fullScreenRequested = True
+                Threading.Volatile.Write(_pendingFullScreenRequest, False)
                 spectrumForm.QueueFullScreenTransition()
                 Return
             End If
@@ -916,6 +918,7 @@ Partial Public Class frmSpectrum
             End If
 
             Try
+                StopAutomaticTapeLoad()
                 StopAndDisposeRuntime()
                 Dim resolvedFileName As String = ZipFileSupport.ResolveFile(dialog.FileName, Me, ".sna", ".z80")
 
@@ -1555,6 +1558,8 @@ Partial Public Class frmSpectrum
         End If
 
         _activeRuntime = value
+        _isPaused = False
+        _btnStartPause.Text = "Pause"
 
         If _cmbSpeed.SelectedIndex >= 0 Then
             _activeRuntime.SpeedMultiplier = GetSelectedSpeedMultiplier()
