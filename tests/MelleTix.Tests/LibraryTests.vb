@@ -69,6 +69,7 @@ Public Class LibraryTests
         Dim library As String = NewFolder("library_scan")
         Directory.CreateDirectory(Path.Combine(library, "Arcade", "Classic"))
         File.WriteAllBytes(Path.Combine(library, "Arcade", "Classic", "game.tap"), {0})
+        File.WriteAllText(Path.Combine(library, "Arcade", "Classic", "notes.s"), "")   ' ".s" only begins ".sna"
 
         Using form As MelleTix.FrmMain = NewMainForm()
             Dim root As New TreeNode("48K")
@@ -76,8 +77,33 @@ Public Class LibraryTests
 
             Assert.Equal("Arcade", root.Nodes(0).Text)
             Assert.Equal("Classic", root.Nodes(0).Nodes(0).Text)
-            Assert.Equal("game", root.Nodes(0).Nodes(0).Nodes(0).Text)
+            Assert.Equal("game", Assert.Single(root.Nodes(0).Nodes(0).Nodes).Text)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableLibraryIndexIsRescannedWithItsSearchList()
+        Dim library As String = NewFolder("library_index")
+        Dim index As String = Path.Combine(Path.GetDirectoryName(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)), "MelleTix.dat")
+        Dim state As String = Path.Combine(Path.GetDirectoryName(index), "MelleTix.TreeViewState.json")
+        Dim saved = {index, state}.Where(AddressOf File.Exists).ToDictionary(Function(f) f, AddressOf File.ReadAllBytes)
+        Try
+            File.WriteAllText(index, "[{""Text"":""48K"",")             ' cut short, as by a crash while saving
+            Using form As MelleTix.FrmMain = NewMainForm()
+                SelectGame(form, library)
+                form.EmulatorSettings = New MelleTix.FrmMain.EmuSettings With {.Enable48K = True}
+                form.ReadRomDirs("")                                   ' as the form's Load does
+
+                Assert.Equal("Game", form.TreeView1.Nodes(0).Nodes(0).Text)
+                Assert.Contains("Game", form.txtSearch.AutoCompleteCustomSource.Cast(Of String)())
+            End Using
+        Finally
+            ' Later forms in this run would write their tree state there too.
+            GetType(MelleTix.FrmMain).GetField("MelleTixDataPath", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+            For Each kept In {index, state}
+                If saved.ContainsKey(kept) Then File.WriteAllBytes(kept, saved(kept)) Else File.Delete(kept)
+            Next
+        End Try
     End Sub
 
     <Fact>
