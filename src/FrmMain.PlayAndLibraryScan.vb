@@ -316,19 +316,6 @@ Partial Public Class FrmMain
                 End If
             End With
 
-            'Build autocomplete list          
-            If BuildAutocompleteList Then
-                AutocompleteList.Clear()
-                PopulateAutoCompleteList(TreeView1.Nodes)
-
-                With txtSearch
-                    .AutoCompleteMode = AutoCompleteMode.SuggestAppend
-                    .AutoCompleteSource = AutoCompleteSource.CustomSource
-                    .AutoCompleteCustomSource = AutocompleteList
-                End With
-                BuildAutocompleteList = False
-            End If
-
             'Filter nodes
             FilterNodes(Me.TreeView1.Nodes, "")
             ApplyLibraryNodeIcons(TreeView1.Nodes)
@@ -348,6 +335,7 @@ Partial Public Class FrmMain
         'Build autocomplete list
         If BuildAutocompleteList Then
             AutocompleteList.Clear()
+            PopulateAutoCompleteList(TreeView1.Nodes)
             txtSearch.AutoCompleteMode = AutoCompleteMode.SuggestAppend
             txtSearch.AutoCompleteSource = AutoCompleteSource.CustomSource
             txtSearch.AutoCompleteCustomSource = AutocompleteList
