@@ -472,7 +472,7 @@ Public Class FrmMain
             If strPic > String.Empty AndAlso lblFileName.Text > String.Empty Then
                 Dim strFilecheck As String = String.Empty
                 ' Only the loading screen mode accepts a .SCR, and it takes priority. Other images
-                ' are tried as GIF, then PNG, then JPG, and the first one found wins.
+                ' are tried as GIF, then PNG, then JPG, then BMP, and the first one found wins.
                 If My.Computer.FileSystem.FileExists(strPath & strPic & strImageName & ".SCR") AndAlso iPreviewMode = 2 Then
                     FrmViewSCR.LoadScreen(strPath & FileDirs.Screens & strImageName & ".SCR", pbPreview)
                     Exit Sub
@@ -482,6 +482,8 @@ Public Class FrmMain
                     strFilecheck = strPath & strPic & strImageName & ".PNG"
                 ElseIf My.Computer.FileSystem.FileExists(strPath & strPic & strImageName & ".JPG") Then
                     strFilecheck = strPath & strPic & strImageName & ".JPG"
+                ElseIf My.Computer.FileSystem.FileExists(strPath & strPic & strImageName & ".BMP") Then
+                    strFilecheck = strPath & strPic & strImageName & ".BMP"
                 Else
                     pbPreview.Image = My.Resources.tape_loading_error
                     ImagemenuItems(True, False)
@@ -1123,7 +1125,7 @@ Public Class FrmMain
                             If IO.File.Exists(.FileName) Then
                                 IO.File.Delete(.FileName)
                             End If
-                            pbPreview.Image.Save(.FileName)
+                            pbPreview.Image.Save(.FileName, {System.Drawing.Imaging.ImageFormat.Gif, System.Drawing.Imaging.ImageFormat.Png, System.Drawing.Imaging.ImageFormat.Jpeg}(.FilterIndex - 1))
                         Catch ex As Exception
                             MsgBox("Error: " & ex.Message, MsgBoxStyle.ApplicationModal)
                         End Try

@@ -171,9 +171,8 @@ Partial Public Class FrmMain
                         Try
                             ' delete existing file if it exists
                             If File.Exists(SaveFileDialog.FileName) Then File.Delete(SaveFileDialog.FileName)
-                            ' Save without an ImageFormat writes the image in its own format. The
-                            ' extension picked in the dialog does not convert it.
-                            pbPreview.Image.Save(SaveFileDialog.FileName)
+                            ' The image is written in the type picked in the dialog: GIF, PNG or JPG.
+                            pbPreview.Image.Save(SaveFileDialog.FileName, {ImageFormat.Gif, ImageFormat.Png, ImageFormat.Jpeg}(.FilterIndex - 1))
                         Catch ex As Exception
                             MsgBox("Error: " & ex.Message)
                         End Try

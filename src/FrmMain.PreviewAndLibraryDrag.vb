@@ -262,7 +262,7 @@ Partial Public Class FrmMain
 
                 ' Paths are joined by plain concatenation, e.g. path & prefix & "Manic Miner" &
                 ' ".GIF", so sCurrentPath and each FileDirs prefix must end in a separator. Lookup
-                ' order is SCR (mode 2 only), then GIF, PNG, JPG, and the first file found wins.
+                ' order is SCR (mode 2 only), then GIF, PNG, JPG, BMP, and the first file found wins.
                 Dim sFullFileName As String = String.Empty
 
                 ' Check for SCR
@@ -290,9 +290,13 @@ Partial Public Class FrmMain
 
                     sFullFileName = sCurrentPath & sPrefix & sFilename & ".JPG"
 
+                ElseIf My.Computer.FileSystem.FileExists(sCurrentPath & sPrefix & sFilename & ".BMP") = True Then
+
+                    sFullFileName = sCurrentPath & sPrefix & sFilename & ".BMP"
+
                 Else
 
-                    ' No image was found in any of the three photo formats, so show the error
+                    ' No image was found in any of the four photo formats, so show the error
                     ' picture.
                     pbPreview.Image = My.Resources.tape_loading_error
 

@@ -28,12 +28,13 @@ Public Class LibraryTests
         timer.Start()
     End Sub
 
-    ' Answers the next file dialog titled title with fileName, as a user typing it and pressing Open.
-    Private Shared Sub AnswerFileDialog(title As String, fileName As String)
+    ' Answers the next file dialog titled title with fileName, as a user typing it and pressing
+    ' Open, or the button given.
+    Friend Shared Sub AnswerFileDialog(title As String, fileName As String, Optional button As String = "Open")
         WhenFormOpens(title,
             Sub(controls)
                 controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                PressButton(controls, "Open")
+                PressButton(controls, button)
             End Sub)
     End Sub
 
@@ -107,13 +108,9 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub ImportedPngIsShownAndDeleteRemovesIt()
+    Public Sub ImportedPictureIsShownExportedInThePickedTypeAndDeleted()
         Dim library As String = NewFolder("library_images")
         Directory.CreateDirectory(library & "Thumbs")
-        Dim picture As String = Path.Combine(Path.GetTempPath(), "import.png")
-        Using bmp As New Bitmap(7, 5)
-            bmp.Save(picture, Imaging.ImageFormat.Png)
-        End Using
 
         Using form As MelleTix.FrmMain = NewMainForm()
             form.FileDirs.Thumbnails = "Thumbs" & Path.DirectorySeparatorChar
@@ -122,12 +119,23 @@ Public Class LibraryTests
             GetType(MelleTix.FrmMain).GetField("iPreviewMode", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, 1)
             Invoke(form, "ChangePreviewMode", 0)
 
-            AnswerFileDialog("Select file to import", picture)
-            form.tsImagePreviewImport.PerformClick()
+            For Each format As Imaging.ImageFormat In {Imaging.ImageFormat.Png, Imaging.ImageFormat.Bmp}
+                Dim picture As String = Path.Combine(Path.GetTempPath(), "import." & format.ToString())
+                Using bmp As New Bitmap(7, 5)
+                    bmp.Save(picture, format)
+                End Using
+                AnswerFileDialog("Select file to import", picture)
+                form.tsImagePreviewImport.PerformClick()
 
-            Assert.Equal(New Size(7, 5), form.pbPreview.Image.Size)
-            form.tsImagePreviewDelete.PerformClick()
-            Assert.Empty(Directory.GetFiles(library & "Thumbs"))
+                Assert.Equal(New Size(7, 5), form.pbPreview.Image.Size)
+                Dim exported As String = Path.Combine(Path.GetTempPath(), "export.gif")   ' the dialog's first type
+                File.Delete(exported)
+                AnswerFileDialog("Save As", exported, "Save")
+                form.tsImagePreviewExport.PerformClick()
+                Assert.Equal("GIF8", Text.Encoding.ASCII.GetString(File.ReadAllBytes(exported), 0, 4))
+                form.tsImagePreviewDelete.PerformClick()
+                Assert.Empty(Directory.GetFiles(library & "Thumbs"))
+            Next
         End Using
     End Sub
 
