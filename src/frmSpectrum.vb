@@ -918,14 +918,14 @@ Partial Public Class frmSpectrum
             End If
 
             Try
-                StopAutomaticTapeLoad()
-                StopAndDisposeRuntime()
                 Dim resolvedFileName As String = ZipFileSupport.ResolveFile(dialog.FileName, Me, ".sna", ".z80")
 
                 If String.IsNullOrEmpty(resolvedFileName) Then
                     Exit Sub
                 End If
 
+                StopAutomaticTapeLoad()
+                StopAndDisposeRuntime()
                 LaunchSnapshot(resolvedFileName)
 
             Catch ex As Exception

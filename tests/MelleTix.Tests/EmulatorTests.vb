@@ -71,4 +71,22 @@ Public Class EmulatorTests
         Assert.Equal(&HB3, CInt(machine.ReadMemory(&HC000US)))
     End Sub
 
+    <Fact>
+    Public Sub CancelledZipEntryChoiceLeavesTheMachineRunning()
+        Dim zip As String = Path.Combine(Path.GetTempPath(), "two.zip")
+        File.Delete(zip)
+        Using archive = IO.Compression.ZipFile.Open(zip, IO.Compression.ZipArchiveMode.Create)
+            archive.CreateEntry("one.sna") : archive.CreateEntry("two.sna")
+        End Using
+
+        Using form As New MelleTix.frmSpectrum()
+            form.LaunchBlankMachine()
+            LibraryTests.AnswerFileDialog("Load Spectrum 48K Snapshot", zip)
+            LibraryTests.WhenFormOpens("Choose a file from the ZIP archive", Sub(controls) LibraryTests.PressButton(controls.OfType(Of FlowLayoutPanel)().Single().Controls, "Cancel"))
+            GetType(MelleTix.frmSpectrum).GetMethod("LoadSnapshotClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {form, EventArgs.Empty})
+
+            Assert.NotNull(form._activeRuntime)
+        End Using
+    End Sub
+
 End Class
