@@ -261,7 +261,7 @@ Public Class FrmMain
                     Else : Exit Sub
                     End If
 
-                    txtInfo.LoadFile(strInfoPath)
+                    txtInfo.LoadFile(strInfoPath, If(strInfoPath.EndsWith(".TXT"), RichTextBoxStreamType.PlainText, RichTextBoxStreamType.RichText))
             End Select
         End If
     End Sub
@@ -787,6 +787,17 @@ Public Class FrmMain
                 TvSaved = True
             Catch ex As Exception
                 TvSaved = False
+                TreeView1.EndUpdate()
+                ' The unreadable cache is removed and the whole library rescanned and saved.
+                Try
+                    File.Delete(MelleTixDataPath)
+                Catch
+                End Try
+                If Not File.Exists(MelleTixDataPath) Then
+                    ReadRomDirs("")
+                Else
+                    MessageBox.Show(Me, "Unable to read the saved game library." & Environment.NewLine & Environment.NewLine & ex.Message, "MelleTix Load Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End If
             End Try
 
             ' Filtering happens after the load, so the cache file itself is not reduced.
